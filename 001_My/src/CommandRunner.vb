@@ -1,0 +1,93 @@
+Imports System.Threading
+
+''' <summary>
+''' Runs one check definition against one address and reports the outcome to the service.
+''' </summary>
+Friend NotInheritable Class CommandRunner
+    Private ReadOnly _service As MonitorService
+    Private ReadOnly _definition As df.dh
+    Private ReadOnly _address As IpAddress
+    Private ReadOnly _state As ConnectionState
+    Private ReadOnly _addresses As IpAddress()
+    Private ReadOnly _cancellationToken As System.Threading.CancellationToken
+    Private ReadOnly _handler As IRequestHandler
+    ''' <summary>
+    ''' This is shared by every instance and keyed by the definition's akm, so each handler is built
+    ''' once and then reused.
+    ''' </summary>
+    Friend Shared Handlers As New Dictionary(Of Guid, IRequestHandler)
+    Public Sub New(ByVal service As MonitorService, ByVal definition As df.dh, ByVal address As IpAddress, ByVal state As ConnectionState, ByVal addresses As IpAddress(), ByVal cancellationToken As System.Threading.CancellationToken)
+        _service = service
+        _definition = definition
+        _address = address
+        _state = state
+        _addresses = addresses
+        _cancellationToken = cancellationToken
+
+        ' A cached handler is reused as is, so the address passed here matters only when the
+        ' handler is first created.
+        If Not Handlers.TryGetValue(_definition.akm, _handler) Then
+            Select Case _definition.akr
+                Case df.dg.Ping
+                    ' The aks payload must be of the type matching akr, or DirectCast throws.
+                    _handler = New s(address, DirectCast(definition.aks, a))
+                Case df.dg.Http
+                    _handler = New aa(address, DirectCast(definition.aks, eu))
+                Case df.dg.Plugin
+                    _handler = New kb(address, DirectCast(definition.aks, ModuleRecord))
+                Case df.dg.Tcp
+                    _handler = New TcpProbeClient(address, DirectCast(definition.aks, ar))
+                Case Else
+                    ' An unknown kind throws before anything is cached.
+                    Throw New System.Exception(StringResolver.ResolveString(1776928535))
+            End Select
+
+            Handlers.Add(_definition.akm, _handler)
+        End If
+    End Sub
+    Friend Sub ReportResult(ByVal success As Boolean)
+        Dim target As String
+        ' A handle is shown on its own; otherwise the location is combined with the address.
+        If _definition.akn.HasHandle Then
+            target = _definition.akn.GetHandle.ToString
+        Else
+            target = _definition.akn.GetLocation.mc & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
+        End If
+
+        Logger.ape(_service.buc.alp, _definition.akn, _state._endpoint)
+
+        If success Then
+            ' _addresses must hold at least one entry, because its first address picks the text
+            ' for the IP version.
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target, _service.buc.alr)
+        Else
+            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.buc.alr)
+        End If
+
+        ' This check must come before SetStatus below, which overwrites _status. So it sees the
+        ' status from before this report.
+        If _state._status = p.Rejected Then
+            Dim statusEvent = New LogEvent
+            statusEvent.agv = _service.buc.alp
+            statusEvent.agu = _service.buc.alr
+            statusEvent.ags = EventSeverity.Recovery
+            statusEvent.agt = If(success, StringResolver.ResolveString(1776926922), StringResolver.ResolveString(1776926967))
+            statusEvent.aha = _definition.akn
+            statusEvent.ahb = _state._endpoint
+
+            _service.bvd(statusEvent)
+        End If
+
+        _state.SetStatus(True, Nothing)
+        ' The broadcast follows SetStatus so that listeners receive the updated state.
+        SessionRegistry.BroadcastEvent(_service.buc.alp, _definition.akn, _state)
+
+        _service.bvh(True)
+    End Sub
+    ''' <summary>
+    ''' _addresses(0) must exist because it decides the IPv6 flag passed on.
+    ''' </summary>
+    Friend Sub ForwardRequest(ByVal request As String, ByVal kind As jb, ByVal detail As String)
+        _service.bve(_definition, _address, _addresses(0).GetIpVersion = 6, kind, request, _state, detail)
+    End Sub
+End Class

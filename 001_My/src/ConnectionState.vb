@@ -1,0 +1,47 @@
+Public NotInheritable Class ConnectionState
+    Friend _endpoint As DnsName
+    Friend _status As p = p.Pending
+    Friend _failureReason As String
+    Friend _isPending As Boolean = True
+    Friend _lastUpdated As Date = New Date(630822816000000000L)
+
+    ''' <summary>
+    ''' Both paths stamp the time in UTC. Success clears the reason and the pending flag, and
+    ''' failure stores the reason and sets the pending flag.
+    ''' </summary>
+    Public Sub SetStatus(ByVal success As Boolean, ByVal reason As String)
+        _lastUpdated = Date.UtcNow
+
+        If success Then
+            Me._status = p.Accepted
+            Me._failureReason = Nothing
+            Me._isPending = False
+        Else
+            Me._status = p.Rejected
+            Me._failureReason = reason
+            Me._isPending = True
+        End If
+    End Sub
+
+    Friend Function ToRecord() As ab.NameValuePair
+        Dim record As New ab.NameValuePair
+        record.sd(StringResolver.ResolveString(1776940249), _endpoint.mb(False))
+        record.sf(StringResolver.ResolveString(1776940238), jl.cyz(_status))
+        ' The reason is written only for Rejected, matching the condition FromRecord uses to read
+        ' it.
+        If _status = p.Rejected Then
+            record.sd(StringResolver.ResolveString(1776940081), _failureReason)
+        End If
+        Return record
+    End Function
+    ''' <summary>
+    ''' Only the status and the reason are restored. _endpoint, _isPending and _lastUpdated keep
+    ''' their current values.
+    ''' </summary>
+    Public Sub FromRecord(ByVal record As ab.NameValuePair)
+        _status = jl.cza(record, StringResolver.ResolveString(1776940238))
+        If _status = p.Rejected Then
+            _failureReason = record.so(StringResolver.ResolveString(1776940081))
+        End If
+    End Sub
+End Class

@@ -1,0 +1,223 @@
+Public NotInheritable Class MacroProcessor
+    ''' <summary>
+    ''' Holds one DispatchQueue per subscriber akv, created on that subscriber's first event and
+    ''' reused afterwards.
+    ''' </summary>
+    Friend Shared _sinks As New Dictionary(Of Guid, DispatchQueue)
+
+    Friend NotInheritable Class DispatchQueue
+        Friend _sender As LoggingProvider
+        Private _pending As New Queue(Of LogEvent)
+        Private _isRunning As Boolean
+        ''' <summary>
+        ''' Callers cannot await this. The first call drains the queue, and calls made while it runs
+        ''' only enqueue.
+        ''' </summary>
+        Friend Async Sub EnqueueAndStart(ByVal evt As LogEvent)
+            ' Without a sender, the event is dropped.
+            If _sender Is Nothing Then Exit Sub
+
+            _pending.Enqueue(evt)
+
+            If Not _isRunning Then
+                _isRunning = True
+
+                Do While _pending.Count > 0
+                    Dim current As LogEvent
+                    SyncLock Me
+                        current = _pending.Dequeue
+                    End SyncLock
+
+                    Dim channel = _sender.bh
+                    ' When no channel is available, the loop stops and the events still pending
+                    ' wait for the next call.
+                    If channel Is Nothing Then Exit Do
+
+                    ' Each event gets up to 60 delivery attempts.
+                    For attempt As Integer = 1 To 60
+                        ' Are there previous events still being processed?
+                        If _pending.Count > 59 Then
+                            ' Take events out of the queue if there is a backlog.
+                            Dim previousCount = _pending.Count
+                            SyncLock Me
+                                Dim kept = _pending.Where(Function(queued, position) position < 5 OrElse queued.ags = current.ags).ToArray
+                                _pending.Clear()
+                                For Each item In kept
+                                    _pending.Enqueue(item)
+                                Next
+                            End SyncLock
+
+                            ' A trim that removed events uses up this attempt without sending.
+                            If _pending.Count <> previousCount Then Continue For
+                        End If
+
+                        Dim encode As Func(Of String, String) = Nothing
+
+                        ' When bj is set, every field is URL-escaped.
+                        If channel.bj Then
+                            encode = AddressOf UrlEscape
+                        Else
+                            encode = Function(value) value
+                        End If
+
+                        ' The values must follow the parameter order of bi. The summary agt is
+                        ' passed twice, and missing fields fall back to a resolved default string.
+                        Dim message As String = encode(current.ahd())
+                        Dim detail = encode(current.ahe())
+                        Dim severityName = encode(dt.apa(CInt(current.ags)))
+                        Dim sourceName = encode(If(current.agu, StringResolver.ResolveString(1776930702)))
+                        Dim serviceId = encode(current.agv.ToString)
+                        Dim eventId = encode(If(current.agw Is Nothing, StringResolver.ResolveString(1776930702), current.agw.ToString))
+                        Dim category = encode(If(current.agx, StringResolver.ResolveString(1776930702)))
+                        Dim targetName = encode(If(current.aha Is Nothing, StringResolver.ResolveString(1776930702), current.aha.ToDisplayName(False)))
+                        Dim hostName = encode(If(current.ahb Is Nothing, StringResolver.ResolveString(1776930702), current.ahb.mb(False)))
+                        Dim timestamp = encode(current.ahc())
+                        Dim summary = encode(If(current.agt, StringResolver.ResolveString(1776930702)))
+                        Dim note = encode(If(current.agy, StringResolver.ResolveString(1776930702)))
+                        Dim summaryCopy = encode(If(current.agt, StringResolver.ResolveString(1776930702)))
+
+                        ' Any exception counts as a failed attempt. After the 60th failure, the
+                        ' event goes to the back of the queue and is retried after the others.
+                        Dim delivered As Boolean
+                        Try
+                            delivered = Await channel.bi(message, detail, severityName, sourceName, serviceId, eventId, category, targetName, hostName, timestamp, summary, note, summaryCopy)
+                        Catch ex As System.Exception
+                            delivered = False
+                        End Try
+
+                        ' Is the transmission complete?
+                        If delivered Then
+                            Exit For
+                        ElseIf attempt = 60 Then
+                            ' Put the event back in the queue.
+                            _pending.Enqueue(current)
+                        End If
+                    Next attempt
+                Loop
+
+                ' This is cleared only once the queue is empty or no channel is available.
+                _isRunning = False
+            End If
+        End Sub
+    End Class
+
+
+    ''' <summary>
+    ''' Placeholders are replaced one after another. A value that contains a later placeholder is
+    ''' therefore replaced again, and agt fills two placeholders.
+    ''' </summary>
+    Friend Shared Function ExpandMacros(ByVal template As String, ByVal evt As LogEvent, ByVal urlEncode As Boolean) As String
+        Dim encode As Func(Of String, String) = Nothing
+
+        If urlEncode Then
+            ' Ensure that all parameters are URL-escaped when this flag is set.
+            encode = AddressOf UrlEscape
+        Else
+            encode = Function(value) value
+        End If
+
+        ' Replace literal variables.
+        template = template.Replace(StringResolver.ResolveString(1776937219), encode(evt.ahd()))
+        template = template.Replace(StringResolver.ResolveString(1776937342), encode(evt.ahe()))
+        template = template.Replace(StringResolver.ResolveString(1776937322), encode(dt.apa(CInt(evt.ags))))
+        template = template.Replace(StringResolver.ResolveString(1776937304), encode(If(evt.agu, StringResolver.ResolveString(1776930702))))
+
+        template = template.Replace(StringResolver.ResolveString(1776937650), encode(evt.agv.ToString))
+        template = template.Replace(StringResolver.ResolveString(1776937646), encode(If(evt.agw Is Nothing, StringResolver.ResolveString(1776930702), evt.agw.ToString)))
+        template = template.Replace(StringResolver.ResolveString(1776937629), encode(If(evt.agx, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937715), encode(If(evt.aha Is Nothing, StringResolver.ResolveString(1776930702), evt.aha.ToDisplayName(False))))
+        template = template.Replace(StringResolver.ResolveString(1776937697), encode(If(evt.ahb Is Nothing, StringResolver.ResolveString(1776930702), evt.ahb.mb(False))))
+        template = template.Replace(StringResolver.ResolveString(1776937693), encode(evt.ahc()))
+
+        template = template.Replace(StringResolver.ResolveString(1776937674), encode(If(evt.agt, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937510), encode(If(evt.agy, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937503), encode(If(evt.agt, StringResolver.ResolveString(1776930702))))
+
+        Return template
+    End Function
+
+    ''' <summary>
+    ''' ASCII letters and digits are kept, along with characters in the resolved set, and a space
+    ''' becomes "+". Every other character is written as its UTF-8 bytes, each with a prefix and two
+    ''' uppercase hex digits, so "é" gives two escapes.
+    ''' </summary>
+    Private Shared Function UrlEscape(ByVal value As String) As String
+        ' URL-escape each character.
+        Dim result As New System.Text.StringBuilder
+        For Each ch As Char In value
+            Select Case ch
+                Case "a"c To "z"c, "A"c To "Z"c, "0"c To "9"c
+                    result.Append(ch)
+                Case Else
+                    If StringResolver.ResolveString(1776937482).Contains(CStr(ch)) Then
+                        result.Append(ch)
+                    ElseIf ch = " "c Then
+                        result.Append("+"c)
+                    Else
+                        Dim bytes = System.Text.Encoding.UTF8.GetBytes(CStr(ch))
+                        Array.ForEach(bytes, Sub(b) result.Append(StringResolver.ResolveString(1776937439) & Hex(b).PadLeft(2, "0"c)))
+                    End If
+            End Select
+        Next ch
+
+        Return result.ToString
+    End Function
+
+    ''' <summary>
+    ''' Drops the event when the subscriber's flag for its severity is off. Severities not listed
+    ''' pass through.
+    ''' </summary>
+    Friend Shared Sub Dispatch(ByVal evt As LogEvent, ByVal subscriber As df.Subscriber)
+        ' Is the current event listened to?
+        Select Case evt.ags
+            Case EventSeverity.Information
+                If Not subscriber.akx Then Exit Sub
+            Case EventSeverity.Warning
+                If Not subscriber.aky Then Exit Sub
+            Case EventSeverity.Failure
+                If Not subscriber.akz Then Exit Sub
+            Case EventSeverity.Recovery
+                If Not subscriber.ala Then Exit Sub
+            Case EventSeverity.Escalation
+                If Not subscriber.alb Then Exit Sub
+        End Select
+
+        ' Can we obtain the subscriber's queue?
+        Dim queue As DispatchQueue = Nothing
+        ' The sender is built only once per akv, so later changes to the subscriber do not rebuild
+        ' it.
+        If Not _sinks.TryGetValue(subscriber.akv, queue) Then
+            ' Create the queue.
+            queue = New DispatchQueue
+            queue._sender = CreateSender(subscriber)
+
+            _sinks.Add(subscriber.akv, queue)
+        End If
+
+        ' Enqueue the event.
+        queue.EnqueueAndStart(evt)
+    End Sub
+
+    ''' <summary>
+    ''' Throws on an unknown delivery method. The alc value must match the method's settings type.
+    ''' </summary>
+    Friend Shared Function CreateSender(ByVal subscriber As df.Subscriber) As LoggingProvider
+        ' Create a sender appropriate for the delivery method.
+        Dim sender As LoggingProvider = Nothing
+
+        Select Case subscriber.akw
+            Case df.dl.Email
+                sender = New MailSender(DirectCast(subscriber.alc, SmtpSettings))
+            Case df.dl.EventLog
+                sender = New EventLogSink()
+            Case df.dl.Plugin
+                sender = New jy(DirectCast(subscriber.alc, ModuleRecord))
+            Case df.dl.WebRequest
+                sender = New ContentRequest(DirectCast(subscriber.alc, eu))
+            Case Else
+                Throw New System.Exception(StringResolver.ResolveString(1776937599))
+        End Select
+
+        Return sender
+    End Function
+End Class
