@@ -5,7 +5,7 @@ Imports System.Threading
 ''' </summary>
 Friend NotInheritable Class CommandRunner
     Private ReadOnly _service As MonitorService
-    Private ReadOnly _definition As df.dh
+    Private ReadOnly _definition As SfoConfig.DnsServer
     Private ReadOnly _address As IpAddress
     Private ReadOnly _state As ConnectionState
     Private ReadOnly _addresses As IpAddress()
@@ -16,7 +16,7 @@ Friend NotInheritable Class CommandRunner
     ''' once and then reused.
     ''' </summary>
     Friend Shared Handlers As New Dictionary(Of Guid, IRequestHandler)
-    Public Sub New(ByVal service As MonitorService, ByVal definition As df.dh, ByVal address As IpAddress, ByVal state As ConnectionState, ByVal addresses As IpAddress(), ByVal cancellationToken As System.Threading.CancellationToken)
+    Public Sub New(ByVal service As MonitorService, ByVal definition As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal state As ConnectionState, ByVal addresses As IpAddress(), ByVal cancellationToken As System.Threading.CancellationToken)
         _service = service
         _definition = definition
         _address = address
@@ -26,53 +26,84 @@ Friend NotInheritable Class CommandRunner
 
         ' A cached handler is reused as is, so the address passed here matters only when the
         ' handler is first created.
-        If Not Handlers.TryGetValue(_definition.akm, _handler) Then
-            Select Case _definition.akr
-                Case df.dg.Ping
+        If Not Handlers.TryGetValue(_definition.ID, _handler) Then
+            Select Case _definition.Method
+                Case SfoConfig.DnsUpdateMethod.DNS
                     ' The aks payload must be of the type matching akr, or DirectCast throws.
-                    _handler = New s(address, DirectCast(definition.aks, a))
-                Case df.dg.Http
-                    _handler = New aa(address, DirectCast(definition.aks, eu))
-                Case df.dg.Plugin
-                    _handler = New kb(address, DirectCast(definition.aks, ModuleRecord))
-                Case df.dg.Tcp
-                    _handler = New TcpProbeClient(address, DirectCast(definition.aks, ar))
+                    _handler = New s(address, DirectCast(definition.MethodConfig, DnsUpdaterDnsConfig))
+                Case SfoConfig.DnsUpdateMethod.Http
+                    _handler = New aa(address, DirectCast(definition.MethodConfig, BaseHttpConfig))
+                Case SfoConfig.DnsUpdateMethod.CmdLine
+                    _handler = New kb(address, DirectCast(definition.MethodConfig, PluginCmdLineConfig))
+                Case SfoConfig.DnsUpdateMethod.MS
+                    _handler = New TcpProbeClient(address, DirectCast(definition.MethodConfig, DnsUpdaterMsConfig))
                 Case Else
                     ' An unknown kind throws before anything is cached.
                     Throw New System.Exception(StringResolver.ResolveString(1776928535))
             End Select
 
-            Handlers.Add(_definition.akm, _handler)
+            Handlers.Add(_definition.ID, _handler)
         End If
     End Sub
+    ''' <summary>
+    ''' Runs the update once: ReportResult on success, ForwardRequest on failure. A handler that is not
+    ''' ready is reported as not updated.
+    ''' </summary>
+    Friend Async Function RunAsync() As Task
+        Dim context = New IRequestHandler.RequestContext
+        context._endpoint = _state._endpoint
+        context._targets = _addresses
+        context._index = _service.Definition.DnsRecTTL
+        Dim update = TryCast(_handler, s)
+        If update IsNot Nothing Then update.UseEdns0 = _definition.UseEDNS0
+        If Not _handler.IsReady() Then
+            ReportResult(False)
+            Return
+        End If
+        Dim outcome As CheckOutcome
+        Try
+            If _definition.Method = SfoConfig.DnsUpdateMethod.DNS OrElse _definition.Method = SfoConfig.DnsUpdateMethod.MS Then
+                context._source = Await s.FindZoneAsync(_address, _state._endpoint)
+            End If
+            outcome = Await _handler.ExecuteAsync(context, String.Join(" ", _addresses.Select(Function(address) address.ToString())), _cancellationToken)
+        Catch ex As Exception
+            ForwardRequest(ex.Message, If(TypeOf ex Is TimeoutException OrElse TypeOf ex Is System.Net.Sockets.SocketException OrElse TypeOf ex Is System.Net.WebException, jb.Unreachable, jb.Error), Nothing)
+            Return
+        End Try
+        If outcome.Successful Then
+            ReportResult(True)
+        Else
+            ForwardRequest(outcome.Message, jb.Refused, outcome.Info)
+        End If
+    End Function
     Friend Sub ReportResult(ByVal success As Boolean)
         Dim target As String
         ' A handle is shown on its own; otherwise the location is combined with the address.
-        If _definition.akn.HasHandle Then
-            target = _definition.akn.GetHandle.ToString
+        If _definition.Host.HasHandle Then
+            target = _definition.Host.GetHandle.ToString
         Else
-            target = _definition.akn.GetLocation.mc & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
+            target = _definition.Host.GetLocation.mc & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
         End If
 
-        Logger.ape(_service.buc.alp, _definition.akn, _state._endpoint)
+        Logger.ape(_service.Definition.ID, _definition.Host, _state._endpoint)
 
         If success Then
             ' _addresses must hold at least one entry, because its first address picks the text
             ' for the IP version.
-            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target, _service.buc.alr)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target, _service.Definition.Name)
         Else
-            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.buc.alr)
+            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.Definition.Name)
         End If
 
         ' This check must come before SetStatus below, which overwrites _status. So it sees the
         ' status from before this report.
         If _state._status = p.Rejected Then
             Dim statusEvent = New LogEvent
-            statusEvent.agv = _service.buc.alp
-            statusEvent.agu = _service.buc.alr
-            statusEvent.ags = EventSeverity.Recovery
-            statusEvent.agt = If(success, StringResolver.ResolveString(1776926922), StringResolver.ResolveString(1776926967))
-            statusEvent.aha = _definition.akn
+            statusEvent.agv = _service.Definition.ID
+            statusEvent.agu = _service.Definition.Name
+            statusEvent.Severity = EventSeverity.Recovery
+            statusEvent.Message = If(success, StringResolver.ResolveString(1776926922), StringResolver.ResolveString(1776926967))
+            statusEvent.aha = _definition.Host
             statusEvent.ahb = _state._endpoint
 
             _service.bvd(statusEvent)
@@ -80,7 +111,7 @@ Friend NotInheritable Class CommandRunner
 
         _state.SetStatus(True, Nothing)
         ' The broadcast follows SetStatus so that listeners receive the updated state.
-        SessionRegistry.BroadcastEvent(_service.buc.alp, _definition.akn, _state)
+        SessionRegistry.BroadcastEvent(_service.Definition.ID, _definition.Host, _state)
 
         _service.bvh(True)
     End Sub

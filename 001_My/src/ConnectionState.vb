@@ -23,14 +23,14 @@ Public NotInheritable Class ConnectionState
         End If
     End Sub
 
-    Friend Function ToRecord() As ab.NameValuePair
-        Dim record As New ab.NameValuePair
-        record.sd(StringResolver.ResolveString(1776940249), _endpoint.mb(False))
-        record.sf(StringResolver.ResolveString(1776940238), jl.cyz(_status))
+    Friend Function ToRecord() As JhsObject
+        Dim record As New JhsObject
+        record.Add(StringResolver.ResolveString(1776940249), _endpoint.ToString(False))
+        record.Add(StringResolver.ResolveString(1776940238), jl.cyz(_status))
         ' The reason is written only for Rejected, matching the condition FromRecord uses to read
         ' it.
         If _status = p.Rejected Then
-            record.sd(StringResolver.ResolveString(1776940081), _failureReason)
+            record.Add(StringResolver.ResolveString(1776940081), _failureReason)
         End If
         Return record
     End Function
@@ -38,10 +38,10 @@ Public NotInheritable Class ConnectionState
     ''' Only the status and the reason are restored. _endpoint, _isPending and _lastUpdated keep
     ''' their current values.
     ''' </summary>
-    Public Sub FromRecord(ByVal record As ab.NameValuePair)
+    Public Sub FromRecord(ByVal record As JhsObject)
         _status = jl.cza(record, StringResolver.ResolveString(1776940238))
         If _status = p.Rejected Then
-            _failureReason = record.so(StringResolver.ResolveString(1776940081))
+            _failureReason = record.GetString(StringResolver.ResolveString(1776940081))
         End If
     End Sub
 End Class

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Partial Public NotInheritable Class DnsCheck
+Partial Friend NotInheritable Class DnsCheck
     Inherits CheckBase
 
     ''' <summary>
@@ -9,8 +9,8 @@ Partial Public NotInheritable Class DnsCheck
     ''' that address.
     ''' </summary>
     Public Overrides Async Function ExecuteAsync(ByVal Address As IpAddress, ByVal Token As CancellationToken) As Task(Of CheckOutcome)
-        Dim QueryType As AppConfig.DnsRecordType = If(Me.Settings.UseIPv6, AppConfig.DnsRecordType.AAAA, AppConfig.DnsRecordType.A)
-        Dim Response As DnsClient.Envelope(Of DnsMessageReader) = Await DnsClient.QueryAsync(Address, Me.Settings.QueryName, QueryType, Me.Settings.RecursionDesired)
+        Dim QueryType As AppConfig.DnsRecordType = If(Me.Settings.QTypeAAAA, AppConfig.DnsRecordType.AAAA, AppConfig.DnsRecordType.A)
+        Dim Response As DnsClient.Envelope(Of DnsMessageReader) = Await DnsClient.QueryAsync(Address, Me.Settings.QName, QueryType, Me.Settings.QRD)
         Dim FunctionReturn As New CheckOutcome
         Dim Reader As DnsMessageReader
         FunctionReturn.Successful = False
@@ -29,7 +29,7 @@ Partial Public NotInheritable Class DnsCheck
             FunctionReturn.Message = StringResolver.ResolveString(1776937763) & CByte(Reader.GetResponseCode()).ToString() & StringResolver.ResolveString(1776933543) & DnsMessageReader.GetRecordTypeName(CByte(Reader.GetResponseCode())) & StringResolver.ResolveString(1776933550)
             Return FunctionReturn
         End If
-        If Me.Settings.ExpectedAddress IsNot Nothing Then
+        If Me.Settings.MatchIP IsNot Nothing Then
             Dim Found As Boolean = False
             Dim AnswerName As String = Nothing
             Dim AnswerType As AppConfig.DnsRecordType
@@ -57,15 +57,15 @@ Partial Public NotInheritable Class DnsCheck
                 DataLength = Reader.ReadUInt16()
                 ' A CNAME of class 1 for the queried name fails the check outright. The alias is
                 ' not followed to an address.
-                If AnswerType = AppConfig.DnsRecordType.CName AndAlso AnswerClass = 1 AndAlso AnswerName = Me.Settings.QueryName Then
+                If AnswerType = AppConfig.DnsRecordType.CName AndAlso AnswerClass = 1 AndAlso AnswerName = Me.Settings.QName.ToString(False) Then
                     FunctionReturn.Message = StringResolver.ResolveString(1776937730)
                     Return FunctionReturn
                 End If
                 ' Mismatched name, type or class, or a length other than 4 for A or 16 for AAAA,
                 ' is skipped by its data length. This keeps the reader aligned on the next record.
-                If AnswerName <> Me.Settings.QueryName OrElse AnswerType <> QueryType OrElse AnswerClass <> 1 OrElse (AnswerType = AppConfig.DnsRecordType.A AndAlso DataLength <> 4 OrElse AnswerType = AppConfig.DnsRecordType.AAAA AndAlso DataLength <> 16) Then
+                If AnswerName <> Me.Settings.QName.ToString(False) OrElse AnswerType <> QueryType OrElse AnswerClass <> 1 OrElse (AnswerType = AppConfig.DnsRecordType.A AndAlso DataLength <> 4 OrElse AnswerType = AppConfig.DnsRecordType.AAAA AndAlso DataLength <> 16) Then
                     Reader.Skip(DataLength)
-                ElseIf IpAddress.FromBytes(Reader.ReadBytes(DataLength)) = Me.Settings.ExpectedAddress Then
+                ElseIf IpAddress.FromBytes(Reader.ReadBytes(DataLength)) = Me.Settings.MatchIP Then
                     Found = True
                     ' The scan stops at the first matching record, and any later records are left
                     ' unread.
@@ -74,13 +74,13 @@ Partial Public NotInheritable Class DnsCheck
             Next
             If Not Found Then
                 FunctionReturn.Successful = False
-                FunctionReturn.Message = StringResolver.ResolveString(1776937821) & Me.Settings.ExpectedAddress.ToString()
+                FunctionReturn.Message = StringResolver.ResolveString(1776937821) & Me.Settings.MatchIP.ToString()
                 Return FunctionReturn
             End If
         End If
         ' This runs only after any address check has passed, so an address mismatch is reported
         ' first.
-        If Me.Settings.RequireAuthoritative AndAlso Not Response.IsAuthoritative Then
+        If Me.Settings.MatchAA AndAlso Not Response.IsAuthoritative Then
             FunctionReturn.Successful = False
             FunctionReturn.Message = StringResolver.ResolveString(1776915593)
             Return FunctionReturn

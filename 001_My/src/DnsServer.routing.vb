@@ -113,7 +113,7 @@ Partial Public NotInheritable Class DnsServer
                         If _isClosed Then
                             Return
                         End If
-                    ElseIf AppConfig.AppConfig.UseUpstream Then
+                    ElseIf AppConfig.AppConfig.DnsServForward Then
                         ' Serve() runs only for the first query that needs forwarding. It can
                         ' close the session, so _isClosed is checked after it.
                         If _backupSocket Is Nothing Then
@@ -122,7 +122,7 @@ Partial Public NotInheritable Class DnsServer
                                 Return
                             End If
                         End If
-                        If AppConfig.AppConfig.ClearRecursionDesired Then
+                        If AppConfig.AppConfig.DnsServFwCR Then
                             ' This clears the RD bit (bit 0 of the flags byte) in the copy sent
                             ' upstream.
                             pending(4) = CByte(pending(4) And 254)
@@ -186,12 +186,12 @@ Partial Public NotInheritable Class DnsServer
                 Return
             End Try
 
-            If AppConfig.AppConfig.UseUpstream Then
+            If AppConfig.AppConfig.DnsServForward Then
                 _sendSocket = New Socket(AppConfig.AppConfig.UpstreamEndPoint().AddressFamily, SocketType.Dgram, ProtocolType.Udp)
                 Try
                     ' Binding to port 0 on the wildcard address of the upstream's family lets the
                     ' system pick the outgoing port.
-                    _sendSocket.Bind(New IPEndPoint(If(AppConfig.AppConfig.UpstreamEndPoint().AddressFamily = AddressFamily.InterNetwork, IPAddress.Any, IPAddress.IPv6Any), 0))
+                    _sendSocket.Bind(New IPEndPoint(If(AppConfig.AppConfig.UpstreamEndPoint().AddressFamily = AddressFamily.InterNetwork, System.Net.IPAddress.Any, System.Net.IPAddress.IPv6Any), 0))
                 Catch ex As Exception
                     If _isClosed Then
                         Return
@@ -199,10 +199,10 @@ Partial Public NotInheritable Class DnsServer
                     ReportFailure(StringResolver.ResolveString(1776928470) & ex.Message)
                     Return
                 End Try
-                ReceiveLoop()
+                UdpReply()
             End If
 
-            TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776928293) & AppConfig.AppConfig.ListenEndPoint().ToString(), Nothing)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928293) & AppConfig.AppConfig.ListenEndPoint().ToString(), Nothing)
             ClearCache()
 
             Do
@@ -220,7 +220,7 @@ Partial Public NotInheritable Class DnsServer
                         Return
                     End If
                     _hasFailed = True
-                    TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776928267) & ex.Message, Nothing)
+                    TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928267) & ex.Message, Nothing)
                     Close(False)
                     Return
                 End Try
@@ -242,7 +242,7 @@ Partial Public NotInheritable Class DnsServer
                                 _receiveSocket.BeginSendTo(data, 0, data.Length, SocketFlags.None, result.RemoteEndPoint, Nothing, Nothing)
                             Catch
                             End Try
-                        ElseIf AppConfig.AppConfig.UseUpstream Then
+                        ElseIf AppConfig.AppConfig.DnsServForward Then
                             ForwardQuery(buffer, result.ReceivedBytes, result.RemoteEndPoint)
                         Else
                             'no upstream, refuse the query
@@ -272,7 +272,7 @@ Partial Public NotInheritable Class DnsServer
                         Return
                     End If
                     _hasFailed = True
-                    TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776928350) & ex.Message, Nothing)
+                    TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928350) & ex.Message, Nothing)
                     Close(False)
                     Return
                 End Try
@@ -297,7 +297,7 @@ Partial Public NotInheritable Class DnsServer
                         ' The id in the reply is replaced with the client's own id.
                         buffer(0) = CByte(pending._clientId >> 8)
                         buffer(1) = CByte(pending._clientId And 255)
-                        If AppConfig.AppConfig.ClearRecursionDesired Then
+                        If AppConfig.AppConfig.DnsServFwCR Then
                             ' This restores the client's original RD bit and clears RA (bit 7 of
                             ' byte 3) in the reply.
                             buffer(2) = CByte((buffer(2) And 254) Or If(pending._recursionDesired, 1, 0))
@@ -331,7 +331,7 @@ Partial Public NotInheritable Class DnsServer
                 Return
             End Try
 
-            TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776928097) & AppConfig.AppConfig.ListenEndPoint().ToString(), Nothing)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928097) & AppConfig.AppConfig.ListenEndPoint().ToString(), Nothing)
             ClearCache()
 
             Dim client As Socket = Nothing
@@ -343,7 +343,7 @@ Partial Public NotInheritable Class DnsServer
                         Return
                     End If
                     _hasFailed = True
-                    TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776928439) & ex.Message, Nothing)
+                    TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928439) & ex.Message, Nothing)
                     Close(False)
                     Return
                 End Try

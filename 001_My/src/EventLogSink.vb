@@ -2,7 +2,7 @@ Partial Friend NotInheritable Class EventLogSink
     Inherits LoggingProvider
 
     'writes the entry to the system event log
-    Public Async Function WriteEvent() As Task(Of CheckOutcome)
+    Friend Overrides Async Function SendAsync(item As LogEvent) As Task(Of CheckOutcome)
         Dim entryType As EventLogEntryType
         Try
             Select Case Severity
@@ -17,9 +17,9 @@ Partial Friend NotInheritable Class EventLogSink
             EventLog.WriteEntry(StringResolver.ResolveString(1776942134), GetHeader() & StringResolver.ResolveString(1776938593) & GetBody(), entryType, 100 + CInt(Severity))
         Catch ex As Exception
             ' Write errors are returned as a failed outcome rather than thrown.
-            Return New CheckOutcome With {.Success = False, .Message = ex.Message}
+            Return New CheckOutcome With {.Successful = False, .Message = ex.Message}
         End Try
-        Return New CheckOutcome With {.Success = True}
+        Return New CheckOutcome With {.Successful = True}
     End Function
 
 End Class

@@ -16,8 +16,8 @@ Partial Public NotInheritable Class HttpApiServer
 
 		Dim body As String = Nothing
 
-		If AppConfig.AppConfig.LogRequests Then
-			TraceLog.Write(TraceLog.LogLevel.Info, context.Request.HttpMethod & StringResolver.ResolveString(1776940531) & context.Request.RemoteEndPoint.Address.ToString() & StringResolver.ResolveString(1776940526) & path & StringResolver.ResolveString(1776933543) & context.Request.ContentLength64 & StringResolver.ResolveString(1776940497), Nothing)
+		If AppConfig.AppConfig.HttpLog Then
+			TraceLog.Write(TraceLog.LogLevel.Information, context.Request.HttpMethod & StringResolver.ResolveString(1776940531) & context.Request.RemoteEndPoint.Address.ToString() & StringResolver.ResolveString(1776940526) & path & StringResolver.ResolveString(1776933543) & context.Request.ContentLength64 & StringResolver.ResolveString(1776940497), Nothing)
 		End If
 
 		If Not Authenticate(context) Then
@@ -67,12 +67,12 @@ Partial Public NotInheritable Class HttpApiServer
 				ElseIf context.Request.HttpMethod <> StringResolver.ResolveString(1776934249) AndAlso context.Request.HttpMethod <> StringResolver.ResolveString(1776940302) Then
 					WriteError(context, 405, Nothing)
 				Else
-					Dim list As New NameValueList()
+					Dim list As New JhsArray()
 					For Each entry In TraceLog._entries
-						Dim pair As New NameValuePair()
-						pair.SetValue(StringResolver.ResolveString(1776940403), entry.Time)
-						pair.SetString(StringResolver.ResolveString(1776940408), entry.Text)
-						list.Add(pair)
+						Dim pair As New JhsObject()
+						pair.Add(StringResolver.ResolveString(1776940403), entry.Time)
+						pair.Add(StringResolver.ResolveString(1776940408), entry.Text)
+						list.Elements.Add(pair)
 					Next
 					WriteJson(context, list)
 				End If
@@ -119,8 +119,8 @@ Partial Public NotInheritable Class HttpApiServer
 				ElseIf context.Request.HttpMethod <> StringResolver.ResolveString(1776934239) Then
 					WriteError(context, 405, Nothing)
 				Else
-					For Each check In AppConfig.Checks.Values
-						check.RunNow()
+					For Each check In AppConfig.Monitors.Values
+						check.CheckNow()
 					Next
 					WriteOk(context)
 				End If
@@ -136,7 +136,7 @@ Partial Public NotInheritable Class HttpApiServer
 
 		_listener.IgnoreWriteExceptions = True
 
-		Dim prefix As String = AppConfig.AppConfig.ListenPrefix
+		Dim prefix As String = AppConfig.AppConfig.HttpPrefix
 
 		If Not prefix.EndsWith(StringResolver.ResolveString(1776940069)) Then
 			prefix &= StringResolver.ResolveString(1776940069)
@@ -164,7 +164,7 @@ Partial Public NotInheritable Class HttpApiServer
 
 		ReleaseSessionTimer()
 
-		TraceLog.Write(TraceLog.LogLevel.Info, StringResolver.ResolveString(1776940103) & prefix, Nothing)
+		TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776940103) & prefix, Nothing)
 
 		Dim context As HttpListenerContext = Nothing
 

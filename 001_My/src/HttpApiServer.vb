@@ -15,7 +15,7 @@ Partial Public NotInheritable Class HttpApiServer
     Private Shared _clientSessions As New Dictionary(Of String, ClientSession)()
 
     Public Sub New()
-        ListenAsync()
+        RunListenerAsync()
     End Sub
 
     Friend Shared Sub Start()
@@ -54,20 +54,20 @@ Partial Public NotInheritable Class HttpApiServer
 
     Private Sub RouteCollection(context As HttpListenerContext, body As String)
         Dim errorMessage As String
-        Dim settings As ServerSettings
-        Dim json As JsonValue
+        Dim settings As SfoConfig.SfoOptions
+        Dim json As JhsValue
         Select Case context.Request.HttpMethod
             Case StringResolver.ResolveString(1776934249), StringResolver.ResolveString(1776940302)
-                WriteJson(context, AppConfig.AppConfig.ToJson())
+                WriteJson(context, AppConfig.AppConfig.Serialize())
             Case StringResolver.ResolveString(1776934212)
                 json = Nothing
-                If Not JsonValue.TryParse(body, json) Then
+                If Not JhsValue.TryParse(body, json) Then
                     WriteError(context, 400, StringResolver.ResolveString(1776940691))
                     Return
                 End If
                 settings = Nothing
                 Try
-                    settings = ServerSettings.FromJson(DirectCast(json, NameValuePair))
+                    settings = SfoConfig.SfoOptions.DeSerialize(DirectCast(json, JhsObject))
                 Catch ex As Exception
                     WriteError(context, 422, StringResolver.ResolveString(1776940784))
                     Return
@@ -86,28 +86,28 @@ Partial Public NotInheritable Class HttpApiServer
 
     Private Sub RouteItem(context As HttpListenerContext, path As String, body As String)
         Dim monitor As MonitorService = Nothing
-        Dim item As NameValuePair
-        Dim entry As NameValuePair
+        Dim item As JhsObject
+        Dim entry As JhsObject
         Dim action As String
-        Dim newDefinition As MonitorDefinition
+        Dim newDefinition As SfoConfig.ServerSet
         Dim segment As String
         Dim itemUrl As String = String.Empty
         segment = SplitPathSegment(path)
-        Dim definition As MonitorDefinition
+        Dim definition As SfoConfig.ServerSet
         Dim id As Guid
-        Dim list As NameValueList
+        Dim list As JhsArray
         Dim errorMessage As String
         Dim updateError As String
-        Dim json As JsonValue
-        Dim updateJson As JsonValue
+        Dim json As JhsValue
+        Dim updateJson As JhsValue
 
         If segment.Length = 0 Then
             Select Case context.Request.HttpMethod
                 Case StringResolver.ResolveString(1776934249), StringResolver.ResolveString(1776940302)
-                    list = New NameValueList()
+                    list = New JhsArray()
                     For Each monitor In AppConfig.Monitors.Values
-                        entry = New NameValuePair()
-                        entry.Add(StringResolver.ResolveString(1776940761), monitor.Definition.Id.ToString())
+                        entry = New JhsObject()
+                        entry.Add(StringResolver.ResolveString(1776940761), monitor.Definition.ID.ToString())
                         entry.Add(StringResolver.ResolveString(1776940249), monitor.Definition.Name)
                         If monitor.Status = ProbeStatus.Disabled Then
                             entry.Add(StringResolver.ResolveString(1776940736), StringResolver.ResolveString(1776940595))
@@ -118,8 +118,8 @@ Partial Public NotInheritable Class HttpApiServer
                         Else
                             entry.Add(StringResolver.ResolveString(1776940736), StringResolver.ResolveString(1776940575))
                         End If
-                        entry.Add(StringResolver.ResolveString(1776940545), GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & monitor.Definition.Id.ToString())
-                        list.Add(entry)
+                        entry.Add(StringResolver.ResolveString(1776940545), GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & monitor.Definition.ID.ToString())
+                        list.Elements.Add(entry)
                     Next
                     WriteJson(context, list)
                     Return
@@ -129,13 +129,13 @@ Partial Public NotInheritable Class HttpApiServer
                         Return
                     End If
                     json = Nothing
-                    If Not JsonValue.TryParse(body, json) Then
+                    If Not JhsValue.TryParse(body, json) Then
                         WriteError(context, 400, StringResolver.ResolveString(1776940985))
                         Return
                     End If
                     newDefinition = Nothing
                     Try
-                        newDefinition = MonitorDefinition.FromJson(DirectCast(json, NameValuePair))
+                        newDefinition = SfoConfig.ServerSet.DeSerialize(DirectCast(json, JhsObject))
                     Catch ex As Exception
                         WriteError(context, 422, StringResolver.ResolveString(1776940953))
                         Return
@@ -151,8 +151,8 @@ Partial Public NotInheritable Class HttpApiServer
                     End If
                     context.Response.StatusCode = 201
                     context.Response.StatusDescription = GetStatusText(201)
-                    context.Response.Headers.Add(StringResolver.ResolveString(1776941011), GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & newDefinition.Id.ToString())
-                    WriteJson(context, newDefinition.ToJson())
+                    context.Response.Headers.Add(StringResolver.ResolveString(1776941011), GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & newDefinition.ID.ToString())
+                    WriteJson(context, newDefinition.Serialize())
                     Return
                 Case Else
                     WriteError(context, 405, Nothing)
@@ -175,8 +175,8 @@ Partial Public NotInheritable Class HttpApiServer
             Case String.Empty
                 Select Case context.Request.HttpMethod
                     Case StringResolver.ResolveString(1776934249), StringResolver.ResolveString(1776940302)
-                        item = New NameValuePair()
-                        item.Add(StringResolver.ResolveString(1776940761), monitor.Definition.Id.ToString())
+                        item = New JhsObject()
+                        item.Add(StringResolver.ResolveString(1776940761), monitor.Definition.ID.ToString())
                         item.Add(StringResolver.ResolveString(1776940249), monitor.Definition.Name)
                         If monitor.Status = ProbeStatus.Disabled Then
                             item.Add(StringResolver.ResolveString(1776940736), StringResolver.ResolveString(1776940595))
@@ -187,7 +187,7 @@ Partial Public NotInheritable Class HttpApiServer
                         Else
                             item.Add(StringResolver.ResolveString(1776940736), StringResolver.ResolveString(1776940575))
                         End If
-                        itemUrl = GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & monitor.Definition.Id.ToString() & StringResolver.ResolveString(1776940069)
+                        itemUrl = GetRequestOrigin(context) & StringResolver.ResolveString(1776940663) & monitor.Definition.ID.ToString() & StringResolver.ResolveString(1776940069)
                         item.Add(StringResolver.ResolveString(1776940809), itemUrl & StringResolver.ResolveString(1776940920))
                         item.Add(StringResolver.ResolveString(1776940907), itemUrl & StringResolver.ResolveString(1776940890))
                         item.Add(StringResolver.ResolveString(1776940877), itemUrl & StringResolver.ResolveString(1776939195))
@@ -202,21 +202,21 @@ Partial Public NotInheritable Class HttpApiServer
             Case StringResolver.ResolveString(1776940920)
                 Select Case context.Request.HttpMethod
                     Case StringResolver.ResolveString(1776934249), StringResolver.ResolveString(1776940302)
-                        WriteJson(context, monitor.Definition.ToJson())
+                        WriteJson(context, monitor.Definition.Serialize())
                     Case StringResolver.ResolveString(1776934212)
                         updateJson = Nothing
-                        If Not JsonValue.TryParse(body, updateJson) Then
+                        If Not JhsValue.TryParse(body, updateJson) Then
                             WriteError(context, 400, StringResolver.ResolveString(1776940985))
                             Return
                         End If
                         definition = Nothing
                         Try
-                            definition = MonitorDefinition.FromJson(DirectCast(updateJson, NameValuePair))
+                            definition = SfoConfig.ServerSet.DeSerialize(DirectCast(updateJson, JhsObject))
                         Catch ex As Exception
                             WriteError(context, 422, StringResolver.ResolveString(1776940953))
                             Return
                         End Try
-                        definition.Id = id
+                        definition.ID = id
                         updateError = Nothing
                         If Not LicenseActivator.ValidateMonitor(definition, updateError) Then
                             WriteError(context, 422, updateError)
@@ -286,7 +286,7 @@ Partial Public NotInheritable Class HttpApiServer
         Shutdown(False)
         TraceLog.Write(TraceLog.LogLevel.Information, message, Nothing)
         Dim logEvent As LogEvent
-        Dim subscriber As Subscriber
+        Dim subscriber As SfoConfig.NotifyHandler
         Dim entry As LogEntry
         If _currentSession Is Nothing Then
             entry = New LogEntry()
@@ -296,7 +296,7 @@ Partial Public NotInheritable Class HttpApiServer
             logEvent = New LogEvent()
             logEvent.Severity = EventSeverity.Error
             logEvent.Message = message
-            For Each subscriber In AppConfig.AppConfig.Subscribers
+            For Each subscriber In AppConfig.AppConfig.DefaultNotifiers
                 MacroProcessor.Dispatch(logEvent, subscriber)
             Next
         Else
@@ -315,14 +315,14 @@ Partial Public NotInheritable Class HttpApiServer
     End Sub
 
     Public Shared Function GetBasePath(context As HttpListenerContext) As String
-        If AppConfig.AppConfig.BaseUrl.Length = 0 Then
+        If AppConfig.AppConfig.HttpPrefix.Length = 0 Then
             Return String.Empty
         End If
-        Dim index As Integer = AppConfig.AppConfig.BaseUrl.IndexOf("/"c, 8)
-        If index < 0 Or index = AppConfig.AppConfig.BaseUrl.Length - 1 Then
+        Dim index As Integer = AppConfig.AppConfig.HttpPrefix.IndexOf("/"c, 8)
+        If index < 0 Or index = AppConfig.AppConfig.HttpPrefix.Length - 1 Then
             Return String.Empty
         End If
-        Return AppConfig.AppConfig.BaseUrl.Substring(index, AppConfig.AppConfig.BaseUrl.Length - index - 1)
+        Return AppConfig.AppConfig.HttpPrefix.Substring(index, AppConfig.AppConfig.HttpPrefix.Length - index - 1)
     End Function
 
     Public Shared Function GetRequestOrigin(context As HttpListenerContext) As String
@@ -331,7 +331,7 @@ Partial Public NotInheritable Class HttpApiServer
 
     Friend Shared Function Authenticate(context As HttpListenerContext) As Boolean
         Dim counter As UInteger
-        If AppConfig.AppConfig.Password.Length = 0 Then
+        If AppConfig.AppConfig.HttpPassword.Length = 0 Then
             Return True
         End If
         Dim header As String = context.Request.Headers(StringResolver.ResolveString(1776939227))
@@ -408,7 +408,7 @@ Partial Public NotInheritable Class HttpApiServer
                         Dim expected As String
                         Dim counterBytes As Byte()
                         If String.IsNullOrEmpty(values(StringResolver.ResolveString(1776939120))) Then
-                            Dim ha1 As String = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(Encoding.GetEncoding(1252).GetBytes(StringResolver.ResolveString(1776939110) & AppConfig.AppConfig.Password)))
+                            Dim ha1 As String = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(Encoding.GetEncoding(1252).GetBytes(StringResolver.ResolveString(1776939110) & AppConfig.AppConfig.HttpPassword)))
                             expected = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(ansi.GetBytes(ha1 & StringResolver.ResolveString(1776933968) & session.Nonce & StringResolver.ResolveString(1776933968) & ha2)))
                         Else
                             If values(StringResolver.ResolveString(1776939097)) Is Nothing Then
@@ -432,7 +432,7 @@ Partial Public NotInheritable Class HttpApiServer
                                 Return False
                             End If
                             session.LastCounter = counter
-                            Dim ha1 As String = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(Encoding.GetEncoding(1252).GetBytes(StringResolver.ResolveString(1776939110) & AppConfig.AppConfig.Password)))
+                            Dim ha1 As String = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(Encoding.GetEncoding(1252).GetBytes(StringResolver.ResolveString(1776939110) & AppConfig.AppConfig.HttpPassword)))
                             expected = ByteUtils.BytesToHexRepeat(hasher.ComputeHash(ansi.GetBytes(ha1 & StringResolver.ResolveString(1776933968) & session.Nonce & StringResolver.ResolveString(1776933968) & values(StringResolver.ResolveString(1776939084)) & StringResolver.ResolveString(1776933968) & values(StringResolver.ResolveString(1776939097)) & StringResolver.ResolveString(1776933968) & values(StringResolver.ResolveString(1776939120)) & StringResolver.ResolveString(1776933968) & ha2)))
                         End If
                         If expected <> values(StringResolver.ResolveString(1776929636)) Then
@@ -449,7 +449,7 @@ Partial Public NotInheritable Class HttpApiServer
         Return False
     End Function
 
-    Private Shared Sub WriteJson(context As HttpListenerContext, json As JsonValue)
+    Private Shared Sub WriteJson(context As HttpListenerContext, json As JhsValue)
         WriteResponse(context, StringResolver.ResolveString(1776939443), json.Serialize(True, 0))
     End Sub
 
@@ -478,7 +478,7 @@ Partial Public NotInheritable Class HttpApiServer
     <MethodImpl(MethodImplOptions.NoInlining Or MethodImplOptions.NoOptimization)>
     Friend Shared Sub WriteResponse(context As HttpListenerContext, contentType As String, content As String)
         Dim data As Byte()
-        If AppConfig.AppConfig.LogRequests Then
+        If AppConfig.AppConfig.HttpLog Then
             TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776939378) & context.Request.RemoteEndPoint.Address.ToString() & StringResolver.ResolveString(1776933993) & CStr(context.Response.StatusCode) & StringResolver.ResolveString(1776934241) & context.Response.StatusDescription & StringResolver.ResolveString(1776933526) & CStr(content.Length) & StringResolver.ResolveString(1776939351) & contentType & StringResolver.ResolveString(1776933550), Nothing)
         End If
         context.Response.AddHeader(StringResolver.ResolveString(1776939352), StringResolver.ResolveString(1776933976) & My.Application.Info.Version.ToString())

@@ -14,13 +14,13 @@ Partial Friend NotInheritable Class HttpCheck
         Dim hWR As HttpWebRequest
         Dim hWP As HttpWebResponse
         Dim enEncoding As Encoding = Nothing
-        sURL = New Uri(Me.Settings.Url)
+        sURL = New Uri(Me.Settings.URL)
         ' The resolved address replaces the host while the scheme, port, path and query are kept.
         ' Uri.Port supplies the scheme's default when none is given. IPv4 goes in bare, and other
         ' families get extra text around the address.
         sEndpoint = sURL.Scheme & StringResolver.ResolveString(1776939221) & If(Address.GetAddressFamily() = AddressFamily.InterNetwork, Address.ToString(), StringResolver.ResolveString(1776936716) & Address.ToString() & StringResolver.ResolveString(1776915877)) & StringResolver.ResolveString(1776933968) & CStr(sURL.Port) & sURL.PathAndQuery
         hWR = CType(WebRequest.Create(sEndpoint), HttpWebRequest)
-        If Me.Settings.UsePost Then hWR.Method = StringResolver.ResolveString(1776940302)
+        If Me.Settings.Head Then hWR.Method = StringResolver.ResolveString(1776940302)
         ' The connection goes to the chosen address, but the server still sees the configured
         ' authority as Host.
         hWR.Host = sURL.Authority
@@ -52,7 +52,7 @@ Partial Friend NotInheritable Class HttpCheck
         Dim sResponseBody As String = String.Empty
         ' The body is read only when ContentLength is positive. An unknown length (-1) leaves the
         ' body empty.
-        If hWP.ContentLength > 0L AndAlso Me.Settings.Validator.ReadsBody Then
+        If hWP.ContentLength > 0L AndAlso Me.Settings.Success.ReadsBody Then
             Try
                 ' A missing or unrecognised charset falls back to ASCII.
                 enEncoding = Encoding.GetEncoding(hWP.CharacterSet)
@@ -68,7 +68,7 @@ Partial Friend NotInheritable Class HttpCheck
             End Try
         End If
         Dim sValueError As String = String.Empty
-        If Not Me.Settings.Validator.Validate(hWP, sResponseBody, sValueError) Then
+        If Not Me.Settings.Success.Validate(hWP, sResponseBody, sValueError) Then
             FunctionReturn.Message = sValueError
             FunctionReturn.Successful = False
         Else

@@ -9,13 +9,13 @@ Partial Friend Class ProbeEvaluator
     ''' </summary>
     ''' <returns>the result of the test</returns>
     Protected Async Function PerformTest(ByVal target As String, Optional ByVal expectDone As Boolean = True) As Task(Of CheckOutcome)
-        ' Wait up to qc.bem seconds when a result is needed (numeric checks on, or expectDone);
+        ' Wait up to qc.WaitTime seconds when a result is needed (numeric checks on, or expectDone);
         ' otherwise the timeout is zero.
-        Dim session = New ProbeSession(qc.bej, target, If(qc.bel Or expectDone, TimeSpan.FromSeconds(qc.bem), TimeSpan.Zero))
+        Dim session = New ProbeSession(qc.ExecFile, target, If(qc.WaitForExit Or expectDone, TimeSpan.FromSeconds(qc.WaitTime), TimeSpan.Zero))
 
         Try
             ' ask the test to check a value
-            If qc.bel OrElse expectDone Then
+            If qc.WaitForExit OrElse expectDone Then
                 Await session.afi()
             Else
                 ' Started but not awaited, so this method returns before the probe finishes and
@@ -23,20 +23,20 @@ Partial Friend Class ProbeEvaluator
                 Dim pending = session.afi()
             End If
         Catch ex As ProbeSession.ProbeSessionException
-            Return New CheckOutcome With {.aqj = False, .aql = StringResolver.ResolveString(1776931780) + ex.InnerException.Message}
+            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931780) + ex.InnerException.Message}
         Catch ex As TimeoutException
-            Return New CheckOutcome With {.aqj = False, .aql = StringResolver.ResolveString(1776931629) + CStr(qc.bem) + StringResolver.ResolveString(1776931696)}
+            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931629) + CStr(qc.WaitTime) + StringResolver.ResolveString(1776931696)}
         End Try
 
         ' With nothing to compare and no completion wanted, starting the probe counts as success.
-        If Not qc.bel AndAlso Not expectDone Then
-            Return New CheckOutcome With {.aqj = True}
+        If Not qc.WaitForExit AndAlso Not expectDone Then
+            Return New CheckOutcome With {.Successful = True}
         End If
 
         Dim result = New CheckOutcome()
-        result.aqj = True
+        result.Successful = True
 
-        If qc.bel Then
+        If qc.WaitForExit Then
 
             ' first lets get the target string
             Dim text = session.afg()
@@ -66,50 +66,50 @@ Partial Friend Class ProbeEvaluator
                 builder.Append(If(index < 32 OrElse index > 126, "?"c, value(i)))
             Next
 
-            result.aqk = StringResolver.ResolveString(1776931655) + CStr(session.aff()) + If(builder.Length > 0, StringResolver.ResolveString(1776934070) + builder.ToString(), String.Empty)
+            result.Info = StringResolver.ResolveString(1776931655) + CStr(session.aff()) + If(builder.Length > 0, StringResolver.ResolveString(1776934070) + builder.ToString(), String.Empty)
 
-            ' qc.ben picks the numeric rule against qc.beo: 0 always passes, 1 equal, 2 not equal,
+            ' qc.ExitCodeComp picks the numeric rule against qc.ExitCodeCompTo: 0 always passes, 1 equal, 2 not equal,
             ' 3 greater, 4 less. Any other value keeps the True set above.
-            Select Case qc.ben
+            Select Case qc.ExitCodeComp
                 Case 0
-                    result.aqj = True
+                    result.Successful = True
 
                 Case 1
-                    result.aqj = (session.aff() = qc.beo)
+                    result.Successful = (session.aff() = qc.ExitCodeCompTo)
 
                 Case 2
-                    result.aqj = Not (session.aff() = qc.beo)
+                    result.Successful = Not (session.aff() = qc.ExitCodeCompTo)
 
                 Case 3
-                    result.aqj = (session.aff() > qc.beo)
+                    result.Successful = (session.aff() > qc.ExitCodeCompTo)
 
                 Case 4
-                    result.aqj = (session.aff() < qc.beo)
+                    result.Successful = (session.aff() < qc.ExitCodeCompTo)
             End Select
 
-            If Not result.aqj Then
-                result.aql = StringResolver.ResolveString(1776934076)
-            ElseIf qc.bep > 0 Then
+            If Not result.Successful Then
+                result.Message = StringResolver.ResolveString(1776934076)
+            ElseIf qc.StdOutComp > 0 Then
 
-                Select Case qc.bep
+                Select Case qc.StdOutComp
                     Case 1
-                        result.aqj = text.Contains(qc.beq)
+                        result.Successful = text.Contains(qc.StdOutCompTo)
                     Case 2
-                        result.aqj = Not text.Contains(qc.beq)
+                        result.Successful = Not text.Contains(qc.StdOutCompTo)
 
                     Case 3
-                        ' The regex is built from qc.beq on every call. An invalid pattern throws
+                        ' The regex is built from qc.StdOutCompTo on every call. An invalid pattern throws
                         ' here, and this method does not catch it.
-                        Dim regex = New Regex(qc.beq)
-                        result.aqj = regex.IsMatch(text)
+                        Dim regex = New Regex(qc.StdOutCompTo)
+                        result.Successful = regex.IsMatch(text)
 
                     Case 4
-                        Dim regex = New Regex(qc.beq)
-                        result.aqj = Not regex.IsMatch(text)
+                        Dim regex = New Regex(qc.StdOutCompTo)
+                        result.Successful = Not regex.IsMatch(text)
                 End Select
 
-                If Not result.aqj Then
-                    result.aql = StringResolver.ResolveString(1776934026)
+                If Not result.Successful Then
+                    result.Message = StringResolver.ResolveString(1776934026)
                 End If
             End If
 
@@ -117,7 +117,7 @@ Partial Friend Class ProbeEvaluator
 
         ' This replaces the summary built above.
         If expectDone Then
-            result.aqk = StringResolver.ResolveString(1776934082) + CStr(session.aff()) + StringResolver.ResolveString(1776933924) + session.afg() + StringResolver.ResolveString(1776933902) + session.afh()
+            result.Info = StringResolver.ResolveString(1776934082) + CStr(session.aff()) + StringResolver.ResolveString(1776933924) + session.afg() + StringResolver.ResolveString(1776933902) + session.afh()
         End If
 
         Return result
@@ -130,13 +130,12 @@ End Class
 
 Friend NotInheritable Class ProbeRequestSender
     Inherits ProbeEvaluator
-    Implements CheckBase
 
-    Public Async Function SendRequest(ByVal value As Object) As Task(Of CheckOutcome)
+    Public Overrides Async Function ExecuteAsync(ByVal value As IpAddress, ByVal token As System.Threading.CancellationToken) As Task(Of CheckOutcome)
 
         ' value.ToString() fills the placeholder in the template. The test is then run with
         ' expectDone False.
-        Dim target = qc.bek.Replace(StringResolver.ResolveString(1776937646), value.ToString())
+        Dim target = qc.ExecArgs.Replace(StringResolver.ResolveString(1776937646), value.ToString())
         Return Await PerformTest(target, False)
 
     End Function

@@ -45,13 +45,13 @@ Partial Public NotInheritable Class LicenseActivator
 		' get UTC time +/- offset from server
 		Dim laggard As Integer = (CInt(response(0)) << 16) + (CInt(response(1)) << 8) + response(2)
 
-		Dim record As NameValuePair = New NameValuePair
-		record.SetString(StringResolver.ResolveString(1776941608), StringResolver.ResolveString(1776941597))
-		record.SetString(StringResolver.ResolveString(1776941569), Convert.ToBase64String(machineKey))
-		record.SetString(StringResolver.ResolveString(1776941683), Convert.ToBase64String(message))
-		record.SetString(StringResolver.ResolveString(1776941669), Convert.ToBase64String(response))
-		record.ToJson(True, 0)
-		My.Computer.FileSystem.WriteAllText(AppConfig.GetDataFolder() & StringResolver.ResolveString(1776941655), record.ToJson(True, 0), False)
+		Dim record As JhsObject = New JhsObject
+		record.Add(StringResolver.ResolveString(1776941608), StringResolver.ResolveString(1776941597))
+		record.Add(StringResolver.ResolveString(1776941569), Convert.ToBase64String(machineKey))
+		record.Add(StringResolver.ResolveString(1776941683), Convert.ToBase64String(message))
+		record.Add(StringResolver.ResolveString(1776941669), Convert.ToBase64String(response))
+		record.Serialize(True, 0)
+		My.Computer.FileSystem.WriteAllText(AppConfig.GetDataFolder() & StringResolver.ResolveString(1776941655), record.Serialize(True, 0), False)
 
 		Kind = LicenseKind.Licensed
 		ActivatedOn = New Date(634925952000000000L).AddHours(dateTicksUtcHoursTruncated)

@@ -40,7 +40,7 @@ Public NotInheritable Class MacroProcessor
                             ' Take events out of the queue if there is a backlog.
                             Dim previousCount = _pending.Count
                             SyncLock Me
-                                Dim kept = _pending.Where(Function(queued, position) position < 5 OrElse queued.ags = current.ags).ToArray
+                                Dim kept = _pending.Where(Function(queued, position) position < 5 OrElse queued.Severity = current.Severity).ToArray
                                 _pending.Clear()
                                 For Each item In kept
                                     _pending.Enqueue(item)
@@ -64,23 +64,23 @@ Public NotInheritable Class MacroProcessor
                         ' passed twice, and missing fields fall back to a resolved default string.
                         Dim message As String = encode(current.ahd())
                         Dim detail = encode(current.ahe())
-                        Dim severityName = encode(dt.apa(CInt(current.ags)))
+                        Dim severityName = encode(dt.apa(CInt(current.Severity)))
                         Dim sourceName = encode(If(current.agu, StringResolver.ResolveString(1776930702)))
                         Dim serviceId = encode(current.agv.ToString)
                         Dim eventId = encode(If(current.agw Is Nothing, StringResolver.ResolveString(1776930702), current.agw.ToString))
                         Dim category = encode(If(current.agx, StringResolver.ResolveString(1776930702)))
                         Dim targetName = encode(If(current.aha Is Nothing, StringResolver.ResolveString(1776930702), current.aha.ToDisplayName(False)))
-                        Dim hostName = encode(If(current.ahb Is Nothing, StringResolver.ResolveString(1776930702), current.ahb.mb(False)))
+                        Dim hostName = encode(If(current.ahb Is Nothing, StringResolver.ResolveString(1776930702), current.ahb.ToString(False)))
                         Dim timestamp = encode(current.ahc())
-                        Dim summary = encode(If(current.agt, StringResolver.ResolveString(1776930702)))
+                        Dim summary = encode(If(current.Message, StringResolver.ResolveString(1776930702)))
                         Dim note = encode(If(current.agy, StringResolver.ResolveString(1776930702)))
-                        Dim summaryCopy = encode(If(current.agt, StringResolver.ResolveString(1776930702)))
+                        Dim summaryCopy = encode(If(current.Message, StringResolver.ResolveString(1776930702)))
 
                         ' Any exception counts as a failed attempt. After the 60th failure, the
                         ' event goes to the back of the queue and is retried after the others.
                         Dim delivered As Boolean
                         Try
-                            delivered = Await channel.bi(message, detail, severityName, sourceName, serviceId, eventId, category, targetName, hostName, timestamp, summary, note, summaryCopy)
+                            delivered = Await channel.bi(current, message, detail, severityName, sourceName, serviceId, eventId, category, targetName, hostName, timestamp, summary, note, summaryCopy)
                         Catch ex As System.Exception
                             delivered = False
                         End Try
@@ -119,19 +119,19 @@ Public NotInheritable Class MacroProcessor
         ' Replace literal variables.
         template = template.Replace(StringResolver.ResolveString(1776937219), encode(evt.ahd()))
         template = template.Replace(StringResolver.ResolveString(1776937342), encode(evt.ahe()))
-        template = template.Replace(StringResolver.ResolveString(1776937322), encode(dt.apa(CInt(evt.ags))))
+        template = template.Replace(StringResolver.ResolveString(1776937322), encode(dt.apa(CInt(evt.Severity))))
         template = template.Replace(StringResolver.ResolveString(1776937304), encode(If(evt.agu, StringResolver.ResolveString(1776930702))))
 
         template = template.Replace(StringResolver.ResolveString(1776937650), encode(evt.agv.ToString))
         template = template.Replace(StringResolver.ResolveString(1776937646), encode(If(evt.agw Is Nothing, StringResolver.ResolveString(1776930702), evt.agw.ToString)))
         template = template.Replace(StringResolver.ResolveString(1776937629), encode(If(evt.agx, StringResolver.ResolveString(1776930702))))
         template = template.Replace(StringResolver.ResolveString(1776937715), encode(If(evt.aha Is Nothing, StringResolver.ResolveString(1776930702), evt.aha.ToDisplayName(False))))
-        template = template.Replace(StringResolver.ResolveString(1776937697), encode(If(evt.ahb Is Nothing, StringResolver.ResolveString(1776930702), evt.ahb.mb(False))))
+        template = template.Replace(StringResolver.ResolveString(1776937697), encode(If(evt.ahb Is Nothing, StringResolver.ResolveString(1776930702), evt.ahb.ToString(False))))
         template = template.Replace(StringResolver.ResolveString(1776937693), encode(evt.ahc()))
 
-        template = template.Replace(StringResolver.ResolveString(1776937674), encode(If(evt.agt, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937674), encode(If(evt.Message, StringResolver.ResolveString(1776930702))))
         template = template.Replace(StringResolver.ResolveString(1776937510), encode(If(evt.agy, StringResolver.ResolveString(1776930702))))
-        template = template.Replace(StringResolver.ResolveString(1776937503), encode(If(evt.agt, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937503), encode(If(evt.Message, StringResolver.ResolveString(1776930702))))
 
         Return template
     End Function
@@ -167,31 +167,31 @@ Public NotInheritable Class MacroProcessor
     ''' Drops the event when the subscriber's flag for its severity is off. Severities not listed
     ''' pass through.
     ''' </summary>
-    Friend Shared Sub Dispatch(ByVal evt As LogEvent, ByVal subscriber As df.Subscriber)
+    Friend Shared Sub Dispatch(ByVal evt As LogEvent, ByVal subscriber As SfoConfig.NotifyHandler)
         ' Is the current event listened to?
-        Select Case evt.ags
+        Select Case evt.Severity
             Case EventSeverity.Information
-                If Not subscriber.akx Then Exit Sub
+                If Not subscriber.EvServerDown Then Exit Sub
             Case EventSeverity.Warning
-                If Not subscriber.aky Then Exit Sub
+                If Not subscriber.EvServerRecover Then Exit Sub
             Case EventSeverity.Failure
-                If Not subscriber.akz Then Exit Sub
+                If Not subscriber.EvDnsUpdateFail Then Exit Sub
             Case EventSeverity.Recovery
-                If Not subscriber.ala Then Exit Sub
+                If Not subscriber.EvDnsUpdateRecover Then Exit Sub
             Case EventSeverity.Escalation
-                If Not subscriber.alb Then Exit Sub
+                If Not subscriber.EvGeneral Then Exit Sub
         End Select
 
         ' Can we obtain the subscriber's queue?
         Dim queue As DispatchQueue = Nothing
         ' The sender is built only once per akv, so later changes to the subscriber do not rebuild
         ' it.
-        If Not _sinks.TryGetValue(subscriber.akv, queue) Then
+        If Not _sinks.TryGetValue(subscriber.ID, queue) Then
             ' Create the queue.
             queue = New DispatchQueue
             queue._sender = CreateSender(subscriber)
 
-            _sinks.Add(subscriber.akv, queue)
+            _sinks.Add(subscriber.ID, queue)
         End If
 
         ' Enqueue the event.
@@ -201,19 +201,19 @@ Public NotInheritable Class MacroProcessor
     ''' <summary>
     ''' Throws on an unknown delivery method. The alc value must match the method's settings type.
     ''' </summary>
-    Friend Shared Function CreateSender(ByVal subscriber As df.Subscriber) As LoggingProvider
+    Friend Shared Function CreateSender(ByVal subscriber As SfoConfig.NotifyHandler) As LoggingProvider
         ' Create a sender appropriate for the delivery method.
         Dim sender As LoggingProvider = Nothing
 
-        Select Case subscriber.akw
-            Case df.dl.Email
-                sender = New MailSender(DirectCast(subscriber.alc, SmtpSettings))
-            Case df.dl.EventLog
+        Select Case subscriber.Method
+            Case SfoConfig.NotifyMethod.Email
+                sender = New MailSender(DirectCast(subscriber.MethodConfig, NotifierEmailConfig))
+            Case SfoConfig.NotifyMethod.WinEvent
                 sender = New EventLogSink()
-            Case df.dl.Plugin
-                sender = New jy(DirectCast(subscriber.alc, ModuleRecord))
-            Case df.dl.WebRequest
-                sender = New ContentRequest(DirectCast(subscriber.alc, eu))
+            Case SfoConfig.NotifyMethod.CmdLine
+                sender = New jy(DirectCast(subscriber.MethodConfig, PluginCmdLineConfig))
+            Case SfoConfig.NotifyMethod.Http
+                sender = New ContentRequest(DirectCast(subscriber.MethodConfig, BaseHttpConfig))
             Case Else
                 Throw New System.Exception(StringResolver.ResolveString(1776937599))
         End Select

@@ -42,13 +42,13 @@ Partial Friend NotInheritable Class MonitorService
                     End If
                 Next
             End If
-            Me.NextRunUtc = Started.AddSeconds(If(Healthy, Me.Definition.HealthyIntervalSeconds, Me.Definition.FailingIntervalSeconds))
+            Me.NextRunUtc = Started.AddSeconds(If(Healthy, Me.Definition.PollingIVGood, Me.Definition.PollingIVBad))
             Me.Status = ProbeStatus.Idle
             For Each Item As ItemState In Me.Items
                 ' The first critical target with StopOnFailure stops monitoring and returns
                 ' without a final broadcast.
-                If Item._state = ItemState.AlertLevel.Critical AndAlso Item._source.StopOnFailure Then
-                    TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776916258) & Item._source.GetDisplayName() & StringResolver.ResolveString(1776916233), Me.Definition.LogName)
+                If Item._state = ItemState.AlertLevel.Critical AndAlso Item._source.PauseOnFail Then
+                    TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776916258) & Item._source.DisplayNameAndOrIP & StringResolver.ResolveString(1776916233), Me.Definition.Name)
                     Me.StopMonitoring()
                     Return
                 End If
@@ -63,13 +63,13 @@ Partial Friend NotInheritable Class MonitorService
     ''' </summary>
     Private Async Function ProbeAsync(ByVal Item As ItemState, ByVal Attempt As Integer, ByVal Token As CancellationToken) As Task(Of CheckOutcome)
         If Token.IsCancellationRequested Then Return Nothing
-        TraceLog.Write(TraceLog.LogLevel.Information, Me.GetCheck().DisplayName() & StringResolver.ResolveString(1776934241) & Item._source.GetDisplayName() & If(Attempt > 0, StringResolver.ResolveString(1776916347) & CStr(Attempt) & StringResolver.ResolveString(1776933550), String.Empty), Me.Definition.LogName)
-        Dim Outcome As CheckOutcome = Await Me.GetCheck().ExecuteAsync(Item._source.Address, Token)
+        TraceLog.Write(TraceLog.LogLevel.Information, Me.GetCheck().DisplayName() & StringResolver.ResolveString(1776934241) & Item._source.DisplayNameAndOrIP & If(Attempt > 0, StringResolver.ResolveString(1776916347) & CStr(Attempt) & StringResolver.ResolveString(1776933550), String.Empty), Me.Definition.Name)
+        Dim Outcome As CheckOutcome = Await Me.GetCheck().ExecuteAsync(Item._source.PollIP, Token)
         If Token.IsCancellationRequested Then Return Nothing
         If Outcome.Successful Then
-            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776916310) & Item._source.GetDisplayName() & If(String.IsNullOrEmpty(Outcome.Info), String.Empty, StringResolver.ResolveString(1776914611) & Outcome.Info), Me.Definition.LogName)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776916310) & Item._source.DisplayNameAndOrIP & If(String.IsNullOrEmpty(Outcome.Info), String.Empty, StringResolver.ResolveString(1776914611) & Outcome.Info), Me.Definition.Name)
         Else
-            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776914607) & Item._source.GetDisplayName() & StringResolver.ResolveString(1776933526) & Outcome.Message, Me.Definition.LogName)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776914607) & Item._source.DisplayNameAndOrIP & StringResolver.ResolveString(1776933526) & Outcome.Message, Me.Definition.Name)
         End If
         Return Outcome
     End Function

@@ -46,7 +46,7 @@ Friend NotInheritable Class ObjectReference
         End If
 
         Dim location As DnsName = Nothing
-        If DnsName.nb(text, location, True) Then
+        If DnsName.TryParse(text, location, True) Then
             result = New ObjectReference(location)
             Return True
         End If
@@ -63,7 +63,7 @@ Friend NotInheritable Class ObjectReference
         If _handle IsNot Nothing Then
             Return _handle.ToString
         Else
-            Return _location.mb(full)
+            Return _location.ToString(full)
         End If
     End Function
     Public Function ToFullName() As String
@@ -120,10 +120,10 @@ Friend NotInheritable Class ObjectReference
     Public Sub WriteTo(ByVal writer As PacketWriter)
         ' Is this an Internet address?
         If _handle IsNot Nothing Then
-            writer.ug(1)
-            writer.uu(_handle)
+            writer.WriteByte(1)
+            writer.WriteAddress(_handle)
         Else
-            writer.ug(2)
+            writer.WriteByte(2)
             GetLocation.nn(writer)
         End If
     End Sub

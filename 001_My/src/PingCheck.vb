@@ -4,6 +4,10 @@ Imports System.Threading
 Friend NotInheritable Class PingCheck
     Inherits CheckBase
 
+    Public Overrides Function DisplayName() As String
+        Return "PING"
+    End Function
+
     ''' <summary>
     ''' Pings a remote IP address without returning any exceptions.
     ''' </summary>

@@ -28,7 +28,7 @@ Friend NotInheritable Class SqlCeCacheWriter
     End Enum
 
     Public Shared Sub InitializeDatabase()
-        Dim DbPath As String = AppConfig.ajd() + StringResolver.ResolveString(1776930779)
+        Dim DbPath As String = AppConfig.GetDataFolder() + StringResolver.ResolveString(1776930779)
         Dim ConnStr As String = StringResolver.ResolveString(1776930611) + DbPath
         dbc = New SqlCeConnection(ConnStr)
         Dim alCmd As SqlCeCommand
@@ -62,11 +62,11 @@ Friend NotInheritable Class SqlCeCacheWriter
             alCmd.ExecuteNonQuery()
         End If
 
-        cth.ahq()
+        cth.Start()
     End Sub
 
     Public Shared Sub Shutdown()
-        cth.ahr()
+        cth.Stop()
         dbc.Close()
     End Sub
 
@@ -121,14 +121,14 @@ Friend NotInheritable Class SqlCeCacheWriter
         Dim cmd As SqlCeCommand = dbc.CreateCommand
 
         cmd.CommandText = StringResolver.ResolveString(1776928836)
-        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929263), If(statinfo.aqj = True, EventKind.[PollSuccess], EventKind.[PollFail]))
+        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929263), If(statinfo.Successful = True, EventKind.[PollSuccess], EventKind.[PollFail]))
         ' Stored in UTC, the same clock PurgeOldRecords compares against.
         cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929237), System.DateTime.UtcNow)
         cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929243), guid)
         cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929217), FormatNetAddress(ip))
         ' Nothing becomes an empty string, and longer text is cut to 100 characters.
-        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929079), Left(If(statinfo.aqk IsNot Nothing, statinfo.aqk, String.Empty), 100))
-        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929085), Left(If(statinfo.aql IsNot Nothing, statinfo.aql, String.Empty), 100))
+        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929079), Left(If(statinfo.Info IsNot Nothing, statinfo.Info, String.Empty), 100))
+        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929085), Left(If(statinfo.Message IsNot Nothing, statinfo.Message, String.Empty), 100))
         cmd.ExecuteNonQuery()
     End Sub
 
@@ -208,10 +208,10 @@ Friend NotInheritable Class SqlCeCacheWriter
         ' Each row is written as date, kind byte, then two strings; readers of irecs must use the
         ' same order.
         While readr.Read()
-            irecs.uq(CDate(readr.Item(StringResolver.ResolveString(1776929546))))
-            irecs.ug(CByte(readr.Item(StringResolver.ResolveString(1776929663))))
-            irecs.ut(CStr(readr.Item(StringResolver.ResolveString(1776929636))))
-            irecs.ut(CStr(readr.Item(StringResolver.ResolveString(1776929621))))
+            irecs.WriteDate(CDate(readr.Item(StringResolver.ResolveString(1776929546))))
+            irecs.WriteByte(CByte(readr.Item(StringResolver.ResolveString(1776929663))))
+            irecs.WriteString(CStr(readr.Item(StringResolver.ResolveString(1776929636))))
+            irecs.WriteString(CStr(readr.Item(StringResolver.ResolveString(1776929621))))
         End While
 
         readr.Close()
@@ -220,11 +220,11 @@ Friend NotInheritable Class SqlCeCacheWriter
     Friend Shared Sub PurgeOldRecords()
         ' A retention of zero or less turns purging off. With 30, rows older than UtcNow minus 30
         ' days are deleted.
-        If AppConfig.AppConfig.amv <= 0 Then Exit Sub
+        If AppConfig.AppConfig.HistoryPurgeDays <= 0 Then Exit Sub
 
         Dim cmd As SqlCeCommand = dbc.CreateCommand
         cmd.CommandText = StringResolver.ResolveString(1776929606)
-        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929263), System.DateTime.UtcNow.AddDays(-AppConfig.AppConfig.amv))
+        cmd.Parameters.AddWithValue(StringResolver.ResolveString(1776929263), System.DateTime.UtcNow.AddDays(-AppConfig.AppConfig.HistoryPurgeDays))
         cmd.ExecuteNonQuery()
     End Sub
 #End Region

@@ -6,18 +6,18 @@ Imports System.Text
 Partial Public NotInheritable Class TcpProbeClient
     Implements IRequestHandler
 
-    Private Async Function TcpExchange(ByVal update As RecordUpdate) As Task(Of CheckOutcome)
+    Private Async Function TcpExchange(ByVal update As IRequestHandler.RequestContext) As Task(Of CheckOutcome)
         Dim result = New CheckOutcome()
-        result.aqj = False
+        result.Successful = False
         ' Stays Nothing if the constructor throws. Close then fails inside the empty Catch at
         ' CloseSocket.
         Dim socket As Socket = Nothing
 
         Try
-            socket = New Socket(vl.bni(), SocketType.Stream, ProtocolType.Tcp)
-            Await VarIntReader.dcl(socket, New IPEndPoint(vl.bnf(), vk.[to]))
+            socket = New Socket(vl.GetAddressFamily(), SocketType.Stream, ProtocolType.Tcp)
+            Await VarIntReader.ConnectAsync(socket, New IPEndPoint(vl.ToIPAddress(), vk.[to]))
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776927540) + ex.Message
+            result.Message = StringResolver.ResolveString(1776927540) + ex.Message
             GoTo CloseSocket
         End Try
 
@@ -25,21 +25,21 @@ Partial Public NotInheritable Class TcpProbeClient
         Try
             buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 8), 10)
         Catch ex As TimeoutException
-            result.aql = StringResolver.ResolveString(1776927513)
+            result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776927575) + ex.Message
+            result.Message = StringResolver.ResolveString(1776927575) + ex.Message
             GoTo CloseSocket
         End Try
 
         ' The first 7 bytes must be the expected ASCII tag, and byte 7 must be 1.
         If Encoding.ASCII.GetString(buffer, 0, 7) <> StringResolver.ResolveString(1776929959) Then
-            result.aql = StringResolver.ResolveString(1776929961)
+            result.Message = StringResolver.ResolveString(1776929961)
             GoTo CloseSocket
         End If
 
         If buffer(7) <> 1 Then
-            result.aql = StringResolver.ResolveString(1776930022) + CStr(buffer(7)) + StringResolver.ResolveString(1776930014)
+            result.Message = StringResolver.ResolveString(1776930022) + CStr(buffer(7)) + StringResolver.ResolveString(1776930014)
             GoTo CloseSocket
         End If
 
@@ -48,72 +48,72 @@ Partial Public NotInheritable Class TcpProbeClient
             ' Read 16 bytes from the server. They go into the hash and are never sent back.
             challenge = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 16), 10)
         Catch ex As TimeoutException
-            result.aql = StringResolver.ResolveString(1776927513)
+            result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776927575) + ex.Message
+            result.Message = StringResolver.ResolveString(1776927575) + ex.Message
             GoTo CloseSocket
         End Try
 
         Dim writer = New PacketWriter()
-        Dim text = update.dgf.ToString()
+        Dim text = update._source.ToString()
         ' Lengths and counts are single bytes. CByte throws above 255, and nothing here catches
         ' it.
-        writer.ug(CByte(text.Length))
-        writer.uh(Encoding.ASCII.GetBytes(text))
+        writer.WriteByte(CByte(text.Length))
+        writer.WriteBytes(Encoding.ASCII.GetBytes(text))
         ' When the counts from me() match, the host part is written as length 0.
-        If update.dgc.[me]() = update.dgf.[me]() Then
-            writer.ug(0)
+        If update._endpoint.[me]() = update._source.[me]() Then
+            writer.WriteByte(0)
         Else
-            text = update.dgc.ni(0, update.dgc.[me]() - update.dgf.[me]()).ToString()
-            writer.ug(CByte(text.Length))
-            writer.uh(Encoding.ASCII.GetBytes(text))
+            text = update._endpoint.ni(0, update._endpoint.[me]() - update._source.[me]()).ToString()
+            writer.WriteByte(CByte(text.Length))
+            writer.WriteBytes(Encoding.ASCII.GetBytes(text))
         End If
         ' dge as 4 bytes, high byte first, e.g. 3600 gives 00 00 0E 10.
-        writer.ug(CByte(update.dge >> 24))
-        writer.ug(CByte(update.dge >> 16 And 255))
-        writer.ug(CByte(update.dge >> 8 And 255))
-        writer.ug(CByte(update.dge And 255))
+        writer.WriteByte(CByte(update._index >> 24))
+        writer.WriteByte(CByte(update._index >> 16 And 255))
+        writer.WriteByte(CByte(update._index >> 8 And 255))
+        writer.WriteByte(CByte(update._index And 255))
         ' The type byte comes only from the first address, so dgd must hold at least one.
-        writer.ug(CByte(update.dgd(0).bnj()))
-        writer.ug(CByte(update.dgd.Length))
-        For i As Integer = 0 To update.dgd.Length - 1
-            writer.uh(update.dgd(i).bnc())
+        writer.WriteByte(CByte(update._targets(0).GetIpVersion()))
+        writer.WriteByte(CByte(update._targets.Length))
+        For i As Integer = 0 To update._targets.Length - 1
+            writer.WriteBytes(update._targets(i).GetBytes())
         Next
-        Dim body = writer.va()
+        Dim body = writer.ToArray()
 
         ' SHA-1 covers body, the UTF-8 key and the challenge. Only the 20-byte hash is sent, tied
         ' to this connection's challenge.
         writer = New PacketWriter()
-        writer.uh(body)
-        writer.uh(Utf8Codec.EncodeUtf8(vk.tp))
-        writer.uh(challenge)
+        writer.WriteBytes(body)
+        writer.WriteBytes(Utf8Codec.EncodeUtf8(vk.tp))
+        writer.WriteBytes(challenge)
         Dim sha = SHA1.Create()
-        Dim hash = sha.ComputeHash(writer.va())
+        Dim hash = sha.ComputeHash(writer.ToArray())
 
         ' The prefix counts itself, e.g. a 30-byte body gives 2 + 30 + 20 = 52, sent as 00 34.
         Dim length = 2 + body.Length + hash.Length
         writer = New PacketWriter()
-        writer.ug(CByte(length >> 8))
-        writer.ug(CByte(length And 255))
-        writer.uh(body)
-        writer.uh(hash)
-        buffer = writer.va()
+        writer.WriteByte(CByte(length >> 8))
+        writer.WriteByte(CByte(length And 255))
+        writer.WriteBytes(body)
+        writer.WriteBytes(hash)
+        buffer = writer.ToArray()
 
         Try
             socket.BeginSend(buffer, 0, buffer.Length, SocketFlags.None, Nothing, Nothing)
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776929814) + ex.Message
+            result.Message = StringResolver.ResolveString(1776929814) + ex.Message
             GoTo CloseSocket
         End Try
 
         Try
             buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 2), 10)
         Catch ex As TimeoutException
-            result.aql = StringResolver.ResolveString(1776927513)
+            result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776927575) + ex.Message
+            result.Message = StringResolver.ResolveString(1776927575) + ex.Message
             GoTo CloseSocket
         End Try
 
@@ -123,10 +123,10 @@ Partial Public NotInheritable Class TcpProbeClient
         Try
             buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, length - 2), 10)
         Catch ex As TimeoutException
-            result.aql = StringResolver.ResolveString(1776927513)
+            result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
         Catch ex As Exception
-            result.aql = StringResolver.ResolveString(1776927575) + ex.Message
+            result.Message = StringResolver.ResolveString(1776927575) + ex.Message
             GoTo CloseSocket
         End Try
 
@@ -134,15 +134,15 @@ Partial Public NotInheritable Class TcpProbeClient
         ' with no message.
         Select Case buffer(0)
             Case 0
-                result.aqj = True
+                result.Successful = True
             Case 1
-                result.aql = StringResolver.ResolveString(1776929914)
+                result.Message = StringResolver.ResolveString(1776929914)
             Case 2
-                result.aql = StringResolver.ResolveString(1776930209)
+                result.Message = StringResolver.ResolveString(1776930209)
             Case 3
-                result.aql = Encoding.UTF8.GetString(buffer, 1, buffer.Length - 1)
+                result.Message = Encoding.UTF8.GetString(buffer, 1, buffer.Length - 1)
             Case 4
-                result.aql = StringResolver.ResolveString(1776930294) + CStr(buffer(0)) + StringResolver.ResolveString(1776933550)
+                result.Message = StringResolver.ResolveString(1776930294) + CStr(buffer(0)) + StringResolver.ResolveString(1776933550)
         End Select
 
 ' Every failure jumps here so the socket is always closed.
@@ -155,32 +155,32 @@ CloseSocket:
         Return result
     End Function
 
-    Private Async Function BatchQuery(ByVal update As RecordUpdate) As Task(Of CheckOutcome)
+    Private Async Function BatchQuery(ByVal update As IRequestHandler.RequestContext) As Task(Of CheckOutcome)
         ' Only the first address's bnj() chooses the record type for all commands.
-        Dim recordType = If(update.dgd(0).bnj() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
+        Dim recordType = If(update._targets(0).GetIpVersion() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
         ' This is reference identity, unlike the count comparison in TcpExchange.
-        Dim host = If(update.dgf Is update.dgc, StringResolver.ResolveString(1776927239), update.dgc.ni(0, update.dgc.[me]() - update.dgf.[me]()).ToString())
+        Dim host = If(update._source Is update._endpoint, StringResolver.ResolveString(1776927239), update._endpoint.ni(0, update._endpoint.[me]() - update._source.[me]()).ToString())
 
-        Dim response = Await vo(StringResolver.ResolveString(1776927247) + update.dgf.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
+        Dim response = Await vo(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
         If Not response.qb() Then
-            Return New CheckOutcome With {.aqj = False, .aql = StringResolver.ResolveString(1776927338) + response.pz}
+            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927338) + response.pz}
         End If
 
-        response = Await vo(StringResolver.ResolveString(1776927247) + update.dgf.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
+        response = Await vo(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
         If Not response.qb() Then
-            Return New CheckOutcome With {.aqj = False, .aql = StringResolver.ResolveString(1776927648) + recordType + StringResolver.ResolveString(1776927631) + response.pz}
+            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927648) + recordType + StringResolver.ResolveString(1776927631) + response.pz}
         End If
 
         ' One command per address. The first failure returns without undoing commands already
         ' sent.
-        For Each address In update.dgd
-            response = Await vo(StringResolver.ResolveString(1776927742) + update.dgf.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update.dge) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
+        For Each address In update._targets
+            response = Await vo(StringResolver.ResolveString(1776927742) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update._index) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
             If Not response.qb() Then
-                Return New CheckOutcome With {.aqj = False, .aql = StringResolver.ResolveString(1776927724) + recordType + StringResolver.ResolveString(1776927687) + address.ToString() + StringResolver.ResolveString(1776933993) + response.pz}
+                Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927724) + recordType + StringResolver.ResolveString(1776927687) + address.ToString() + StringResolver.ResolveString(1776933993) + response.pz}
             End If
         Next
 
-        Return New CheckOutcome With {.aqj = True}
+        Return New CheckOutcome With {.Successful = True}
     End Function
 
 End Class

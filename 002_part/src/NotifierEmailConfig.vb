@@ -9,7 +9,7 @@ Friend Class NotifierEmailConfig
   Friend FromEmail As String
   Friend Subject As String
   Friend Body As String
-  Friend ServHost As HostNameOrIP
+  Friend ServHost As ObjectReference
   Friend ServPort As Integer = 25
   Friend ServSSL As Boolean = False
   Friend ServAuthID As String = ""
@@ -34,7 +34,7 @@ Friend Class NotifierEmailConfig
     End If
 
     If ServHost IsNot Nothing Then
-      oJ.Add("ServHost", ServHost.ToString(False))
+      oJ.Add("ServHost", ServHost.ToDisplayName(False))
 
       ' Port 25 is the default and is not stored; loading falls back to 25.
       If ServPort <> 25 Then
@@ -73,7 +73,7 @@ Friend Class NotifierEmailConfig
 
     ' Port, SSL and login are read only when a server host was stored, matching Serialize.
     If o.Members.ContainsKey("ServHost") Then
-      nec.ServHost = HostNameOrIP.Parse(o.GetString("ServHost"))
+      nec.ServHost = ObjectReference.Parse(o.GetString("ServHost"))
       nec.ServPort = o.GetInt("ServPort", 25)
       nec.ServSSL = o.GetBool("ServSSL", False)
 

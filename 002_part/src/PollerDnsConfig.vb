@@ -4,10 +4,10 @@ Class PollerDnsConfig
   Implements IConfig
 
 #Region "Config data"
-  Friend QName As DomName
+  Friend QName As DnsName
   Friend QTypeAAAA As Boolean
   Friend QRD As Boolean
-  Friend MatchIP As MyIPAddress = Nothing
+  Friend MatchIP As IpAddress = Nothing
   Friend MatchAA As Boolean
 #End Region
 
@@ -32,14 +32,14 @@ Class PollerDnsConfig
   Public Shared Function DeSerialize(ByVal o As JhsObject) As PollerDnsConfig
     Dim c As New PollerDnsConfig
 
-    c.QName = DomName.Parse(o.GetString("QName"), True)
+    c.QName = DnsName.Parse(o.GetString("QName"), True)
     c.QTypeAAAA = (o.GetString("QType", "A") = "AAAA")
 
     c.QRD = o.GetBool("QRD", False)
 
     Dim mip As String = o.GetString("MatchIP", Nothing)
     If mip IsNot Nothing Then
-      c.MatchIP = MyIPAddress.Parse(mip)
+      c.MatchIP = IpAddress.Parse(mip)
     End If
 
     c.MatchAA = o.GetBool("MatchAA")

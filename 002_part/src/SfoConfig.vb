@@ -114,10 +114,10 @@ Friend Class SfoConfig
         Public DnsIPv6 As Boolean = False
         Public DefaultDNSServers As New List(Of DnsServer)
         Public DnsServEnable As Boolean = False
-        Public DnsServIP As MyIPAddress
+        Public DnsServIP As IpAddress
         Public DnsServPort As Integer = 53
         Public DnsServForward As Boolean = False
-        Public DnsServFwIP As MyIPAddress
+        Public DnsServFwIP As IpAddress
         Public DnsServFwPort As Integer = 53
         Public DnsServFwCR As Boolean = False
         Public ALogSize As Integer = 100
@@ -203,10 +203,10 @@ Friend Class SfoConfig
             Next
 
             sf.DnsServEnable = o.GetBool("DnsServEnable")
-            sf.DnsServIP = If(o.Members.ContainsKey("DnsServIP"), MyIPAddress.Parse(o.GetString("DnsServIP")), Nothing)
+            sf.DnsServIP = If(o.Members.ContainsKey("DnsServIP"), IpAddress.Parse(o.GetString("DnsServIP")), Nothing)
             sf.DnsServPort = o.GetInt("DnsServPort", 53)
             sf.DnsServForward = o.GetBool("DnsServForward", False)
-            sf.DnsServFwIP = If(o.Members.ContainsKey("DnsServFwIP"), MyIPAddress.Parse(o.GetString("DnsServFwIP")), Nothing)
+            sf.DnsServFwIP = If(o.Members.ContainsKey("DnsServFwIP"), IpAddress.Parse(o.GetString("DnsServFwIP")), Nothing)
             sf.DnsServFwPort = o.GetInt("DnsServFwPort", 53)
             sf.DnsServFwCR = o.GetBool("DnsServFwCR", False)
 
@@ -266,7 +266,7 @@ Friend Class SfoConfig
                         Dim bccEmail As String = ReadAttrStr(rdr, "BCC", "")
                         DefEmail = New NotifierEmailConfig
                         With DefEmail
-                            .ServHost = HostNameOrIP.Parse(ReadAttrStr(rdr, "SMTPServer", ""))
+                            .ServHost = ObjectReference.Parse(ReadAttrStr(rdr, "SMTPServer", ""))
                             .ServPort = ReadAttrInt(rdr, "SMTPPort", 25)
                             .ServAuthID = ReadAttrStr(rdr, "UserID", "")
                             .ServAuthPW = V1PWDecrypt(ReadAttrStr(rdr, "Password", ""))
@@ -331,10 +331,10 @@ Friend Class SfoConfig
         Public PollingRetries As Integer
         Public PollingIVRetry As Integer
 
-        Public DnsHostNames As New List(Of DomName)
+        Public DnsHostNames As New List(Of DnsName)
         Public DnsHostOrder As DnsHostOrder = DnsHostOrder.FirstResponding
         Public AllFailLikeAllUp As Boolean = True
-        Public AllFailIP As MyIPAddress
+        Public AllFailIP As IpAddress
         Public DnsRecTTL As Integer = 120
         Public UpdateDefaultDns As Boolean
         Public DnsServers As New List(Of DnsServer)
@@ -376,7 +376,7 @@ Friend Class SfoConfig
 
             a = New JhsArray
             jo.Add("HostNames", a)
-            For Each dn As DomName In DnsHostNames
+            For Each dn As DnsName In DnsHostNames
                 a.Elements.Add(New JhsString(dn.ToString(False)))
             Next
             jo.Add("DnsIpOrder", DnsHostOrderID(DnsHostOrder))
@@ -423,7 +423,7 @@ Friend Class SfoConfig
             ss.UseDefaultNotify = True
             ss.Created = System.DateTime.UtcNow
             ss.Name = ReadAttrStr(rdr, "Domain", "")
-            ss.DnsHostNames.Add(DomName.Parse(ss.Name, True))
+            ss.DnsHostNames.Add(DnsName.Parse(ss.Name, True))
             ' Used only as the greeting wait timeout for the TCP-based service types. It is 0 when
             ' the attribute is absent.
             Dim rxt As Integer = JhXmlRdrWtr.ReadAttrInt(rdr, "ResponseTimeout", 0)
@@ -504,7 +504,7 @@ Friend Class SfoConfig
                     Case "Server"
                         ' A v1 server has a single address, so the public and polling IPs are both
                         ' taken from "IP".
-                        ss.Servers.Add(New Server With {.PublicIP = MyIPAddress.Parse(ReadAttrStr(rdr, "IP", "")), .PollIP = MyIPAddress.Parse(ReadAttrStr(rdr, "IP", "")), .DisplayName = "", .Notes = ""})
+                        ss.Servers.Add(New Server With {.PublicIP = IpAddress.Parse(ReadAttrStr(rdr, "IP", "")), .PollIP = IpAddress.Parse(ReadAttrStr(rdr, "IP", "")), .DisplayName = "", .Notes = ""})
 
                     Case "DNSUpdate"
                         ss.UpdateDefaultDns = ReadAttrBool(rdr, "UseDefault", False)
@@ -525,7 +525,7 @@ Friend Class SfoConfig
                                     End If
                                 Case "DNSAlias"
                                     ' Aliases are added after the name taken from Domain.
-                                    ss.DnsHostNames.Add(DomName.Parse(rdr.ReadString, True))
+                                    ss.DnsHostNames.Add(DnsName.Parse(rdr.ReadString, True))
                             End Select
                         Loop
 
@@ -566,8 +566,8 @@ Friend Class SfoConfig
         Implements IConfig
         Implements IConfigNotes
 
-        Public PublicIP As MyIPAddress
-        Public PollIP As MyIPAddress
+        Public PublicIP As IpAddress
+        Public PollIP As IpAddress
         Public RRWeight As Integer = 1
         Public DisplayName As String
 
@@ -608,8 +608,8 @@ Friend Class SfoConfig
             ' Server and DnsServer objects never write "v" themselves, so this check passes unless
             ' a different version is stored.
             If o.GetInt("v", 2) <> 2 Then Throw New ArgumentException("Unknown configuration data version")
-            s.PublicIP = MyIPAddress.Parse(o.GetString("IP"))
-            s.PollIP = MyIPAddress.Parse(o.GetString("PollIP", s.PublicIP.ToString))
+            s.PublicIP = IpAddress.Parse(o.GetString("IP"))
+            s.PollIP = IpAddress.Parse(o.GetString("PollIP", s.PublicIP.ToString))
             s.RRWeight = o.GetInt("RRWeight", 1)
             s.DisplayName = o.GetString("DisplayName", "")
             s.PauseOnFail = o.GetBool("PauseOnFail", False)
@@ -626,7 +626,7 @@ Friend Class SfoConfig
         Implements IConfigNotes
 
         Public ID As System.Guid = System.Guid.NewGuid
-        Public Host As HostNameOrIP
+        Public Host As ObjectReference
         ''' <summary>
         ''' 12 hours in seconds, 43200.
         ''' </summary>
@@ -639,7 +639,7 @@ Friend Class SfoConfig
 
         Friend Function Serialize() As JhsValue Implements IConfig.Serialize
             Dim jo As New JhsObject
-            jo.Add("Host", Host.ToString(False))
+            jo.Add("Host", Host.ToDisplayName(False))
             jo.Add("ReCheck", CLng(ReCheckDns))
             If IgnoreTTL Then jo.Add("IgnoreTTL", IgnoreTTL)
             ' Written only when false, since the reader defaults EDNS0 to true.
@@ -654,7 +654,7 @@ Friend Class SfoConfig
         Friend Shared Function DeSerialize(o As JhsObject) As DnsServer
             Dim s As New DnsServer
             If o.GetInt("v", 2) <> 2 Then Throw New ArgumentException("Unknown configuration data version")
-            s.Host = HostNameOrIP.Parse(o.GetString("Host"))
+            s.Host = ObjectReference.Parse(o.GetString("Host"))
             s.ReCheckDns = o.GetInt("ReCheck")
             s.IgnoreTTL = o.GetBool("IgnoreTTL", False)
             s.UseEDNS0 = o.GetBool("EDNS0", True)
@@ -693,7 +693,7 @@ Friend Class SfoConfig
         Public Shared Function V1FromXML(rdr As Xml.XmlReader, ssName As String) As DnsServer
 
             Dim ds As New DnsServer
-            ds.Host = HostNameOrIP.Parse(JhXmlRdrWtr.ReadAttrStr(rdr, "IP", ""))
+            ds.Host = ObjectReference.Parse(JhXmlRdrWtr.ReadAttrStr(rdr, "IP", ""))
             Select Case JhXmlRdrWtr.ReadAttrStr(rdr, "UpdateMethod", "").ToUpper
                 Case "DNS"
                     ds.Method = DnsUpdateMethod.DNS
@@ -706,7 +706,7 @@ Friend Class SfoConfig
                     c.UseTSIG = True
                     ' v1 TSIG keys are always converted as MD5.
                     c.TSIGAlgo = TSigSigner.Algo.MD5
-                    c.TSIGKeyName = DomName.Parse(JhXmlRdrWtr.ReadAttrStr(rdr, "KeyName", ""), True)
+                    c.TSIGKeyName = DnsName.Parse(JhXmlRdrWtr.ReadAttrStr(rdr, "KeyName", ""), True)
                     ' A KeyValue that is not valid Base64 throws and stops the conversion.
                     c.TSIGKeyValue = Convert.FromBase64String(JhXmlRdrWtr.ReadAttrStr(rdr, "KeyValue", ""))
                     ds.MethodConfig = c
@@ -727,13 +727,13 @@ Friend Class SfoConfig
                     ds.MethodConfig = c
                 Case "MSWMI"
                     ds.Method = DnsUpdateMethod.Unknown
-                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToString(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - the DNS update method 'Microsoft DNS via WMI' is not directly supported in v. 2. It is still possible to do this using DNS update via command line, but this cannot be converted automatically.")
+                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToDisplayName(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - the DNS update method 'Microsoft DNS via WMI' is not directly supported in v. 2. It is still possible to do this using DNS update via command line, but this cannot be converted automatically.")
                 Case "SCRIPT"
                     ds.Method = DnsUpdateMethod.Unknown
-                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToString(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - the DNS update method 'Scripting' is not directly supported in v. 2. It is still possible to do this using DNS update via command line, but this cannot be converted automatically.")
+                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToDisplayName(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - the DNS update method 'Scripting' is not directly supported in v. 2. It is still possible to do this using DNS update via command line, but this cannot be converted automatically.")
                 Case Else
                     ds.Method = DnsUpdateMethod.Unknown
-                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToString(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - unknown DNS update method '" & JhXmlRdrWtr.ReadAttrStr(rdr, "UpdateMethod", "") & "'")
+                    IssueList.AppendLine("WARNING: Could not convert DNS server " & ds.Host.ToDisplayName(False) & If(String.IsNullOrEmpty(ssName), " from Options dialog / Default DNS servers section", " from Server Set '" & ssName & "'") & " - unknown DNS update method '" & JhXmlRdrWtr.ReadAttrStr(rdr, "UpdateMethod", "") & "'")
             End Select
             Return ds
         End Function

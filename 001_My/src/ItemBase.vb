@@ -1,0 +1,7 @@
+Friend Enum OpCode
+    Label
+End Enum
+
+Friend MustInherit Class ItemBase
+    Public MustOverride Function GetCategory() As OpCode
+End Class

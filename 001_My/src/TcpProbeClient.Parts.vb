@@ -1,0 +1,54 @@
+Imports System.Threading
+
+Partial Public NotInheritable Class TcpProbeClient
+
+    Private ReadOnly vk As DnsUpdaterMsConfig
+    Private ReadOnly vl As IpAddress
+
+    Friend Sub New(ByVal address As IpAddress, ByVal config As DnsUpdaterMsConfig)
+        vl = address
+        vk = config
+    End Sub
+
+    Public Function IsReady() As Boolean Implements IRequestHandler.IsReady
+        Return True
+    End Function
+
+    Public Async Function ExecuteAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
+        If vk.Remote Then
+            Return Await TcpExchange(context)
+        End If
+        Return Await BatchQuery(context)
+    End Function
+
+    ''' <summary>
+    ''' Runs one command line on this machine: the first word is the program, the rest its
+    ''' arguments. A non-zero exit code fails with the command's output.
+    ''' </summary>
+    Private Async Function vo(ByVal commandLine As String) As Task(Of OperationResult)
+        Dim text = commandLine.Trim()
+        Dim split = text.IndexOf(" "c)
+        Dim info = New ProcessStartInfo(If(split < 0, text, text.Substring(0, split)), If(split < 0, String.Empty, text.Substring(split + 1)))
+        info.UseShellExecute = False
+        info.CreateNoWindow = True
+        info.RedirectStandardOutput = True
+        info.RedirectStandardError = True
+        Try
+            Using process = System.Diagnostics.Process.Start(info)
+                Dim output = process.StandardOutput.ReadToEndAsync()
+                Dim errors = process.StandardError.ReadToEndAsync()
+                Await Task.WhenAny(Task.WhenAll(output, errors), Task.Delay(30000))
+                If Not process.WaitForExit(1000) Then
+                    process.Kill()
+                    Return OperationResult.Fail("no exit within 30 seconds")
+                End If
+                If process.ExitCode <> 0 Then
+                    Return OperationResult.Fail((output.Result & " " & errors.Result).Trim())
+                End If
+            End Using
+        Catch ex As Exception
+            Return OperationResult.Fail(ex.Message)
+        End Try
+        Return OperationResult.Success
+    End Function
+End Class
