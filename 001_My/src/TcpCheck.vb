@@ -79,8 +79,12 @@ Friend NotInheritable Class TcpCheck
         Dim count As Integer = 0
         Do While count < buffer.Length
             Dim chunk(buffer.Length - count - 1) As Byte
-            Dim read As Integer = Await VarIntReader.ReceiveAsync(socket, chunk)
-            If read <= 0 Then Exit Do
+            Dim read As Integer
+            Try
+                read = Await VarIntReader.ReceiveAsync(socket, chunk)
+            Catch ex As IO.EndOfStreamException
+                Exit Do
+            End Try
             Array.Copy(chunk, 0, buffer, count, read)
             count += read
             If Array.IndexOf(buffer, CByte(10), 0, count) >= 0 Then Exit Do

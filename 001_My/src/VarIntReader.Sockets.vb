@@ -13,8 +13,13 @@ Partial Module VarIntReader
 		Await Task.Factory.FromAsync(socket.BeginConnect(endPoint, Nothing, Nothing), AddressOf socket.EndConnect)
 	End Function
 
+	' a stream closed by the other end throws, as a failed receive does
 	Friend Async Function ReceiveAsync(socket As Socket, buffer As Byte()) As Task(Of Integer)
-		Return Await ReceiveAtAsync(socket, buffer, 0, buffer.Length)
+		Dim count As Integer = Await ReceiveAtAsync(socket, buffer, 0, buffer.Length)
+		If count = 0 AndAlso socket.SocketType = SocketType.Stream Then
+			Throw New EndOfStreamException()
+		End If
+		Return count
 	End Function
 
 	Private Function ReceiveAtAsync(socket As Socket, buffer As Byte(), offset As Integer, count As Integer) As Task(Of Integer)
