@@ -62,6 +62,22 @@ Partial Public NotInheritable Class DnsServer
         Return Nothing
     End Function
 
+    'a failure of the UDP or the TCP side stays among the current problems until that side binds again or is stopped
+    Private Shared Sub ReportProblem(ByRef failure As LogEntry, message As String)
+        TraceLog.Write(TraceLog.LogLevel.Error, message, Nothing)
+        ClearProblem(failure)
+        failure = New LogEntry With {.Level = LogEntry.LogLevel.Error, .Message = message}
+        Logger.Add(failure)
+    End Sub
+
+    Private Shared Sub ClearProblem(ByRef failure As LogEntry)
+        Dim current As LogEntry = failure
+        If current IsNot Nothing Then
+            Logger.RemoveWhere(Function(entry) entry Is current, True)
+            failure = Nothing
+        End If
+    End Sub
+
     Private Shared Sub CloseSocket(socket As Socket)
         If socket Is Nothing Then
             Return
@@ -186,21 +202,12 @@ Partial Public NotInheritable Class DnsServer
 
         Private Sub ReportFailure(message As String)
             _hasFailed = True
-            TraceLog.Write(TraceLog.LogLevel.Error, message, Nothing)
-            ClearCache()
-            _failure = New LogEntry()
-            _failure.Level = LogEntry.LogLevel.Error
-            _failure.Message = message
-            Logger.Add(_failure)
+            ReportProblem(_failure, message)
             Close(False)
         End Sub
 
         Private Sub ClearCache()
-            If _failure Is Nothing Then
-                Return
-            End If
-            Logger.RemoveWhere(Function(entry) entry Is _failure, True)
-            _failure = Nothing
+            ClearProblem(_failure)
         End Sub
 
         'sends a client's query upstream under an id of its own; a repeated query keeps the id it got
@@ -266,21 +273,12 @@ Partial Public NotInheritable Class DnsServer
 
         Private Sub ReportFailure(message As String)
             _hasFailed = True
-            TraceLog.Write(TraceLog.LogLevel.Error, message, Nothing)
-            ClearCache()
-            _failure = New LogEntry()
-            _failure.Level = LogEntry.LogLevel.Error
-            _failure.Message = message
-            Logger.Add(_failure)
+            ReportProblem(_failure, message)
             Close(False)
         End Sub
 
         Private Sub ClearCache()
-            If _failure Is Nothing Then
-                Return
-            End If
-            Logger.RemoveWhere(Function(entry) entry Is _failure, True)
-            _failure = Nothing
+            ClearProblem(_failure)
         End Sub
 
         'drops closed sessions and closes those idle for a minute
