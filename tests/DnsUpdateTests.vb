@@ -15,7 +15,7 @@ Public Class DnsUpdateTests
 
         Friend Sub New(code As Byte)
             Me.Code = code
-            Task.Run(Sub()
+            Dim serve As New Thread(Sub()
                          Try
                              Do
                                  Dim remote As IPEndPoint = Nothing
@@ -26,7 +26,8 @@ Public Class DnsUpdateTests
                              Loop
                          Catch
                          End Try
-                     End Sub)
+                     End Sub) With {.IsBackground = True}
+            serve.Start()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

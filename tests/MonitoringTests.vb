@@ -12,7 +12,7 @@ Public Class MonitoringTests
         Friend Sub New(greeting As String)
             Me.Greeting = greeting
             Listener.Start()
-            Task.Run(Sub()
+            Dim serve As New Thread(Sub()
                 Try
                     Do
                         Dim client = Listener.AcceptTcpClient()
@@ -22,7 +22,8 @@ Public Class MonitoringTests
                     Loop
                 Catch
                 End Try
-            End Sub)
+            End Sub) With {.IsBackground = True}
+            serve.Start()
         End Sub
 
         Friend Function Port() As Integer
@@ -50,7 +51,7 @@ Public Class MonitoringTests
                     Thread.Sleep(250)
                 End Try
             Loop
-            Task.Run(Sub()
+            Dim serve As New Thread(Sub()
                 Try
                     Do
                         Dim remote As IPEndPoint = Nothing
@@ -60,7 +61,8 @@ Public Class MonitoringTests
                     Loop
                 Catch
                 End Try
-            End Sub)
+            End Sub) With {.IsBackground = True}
+            serve.Start()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -99,7 +101,7 @@ Public Class MonitoringTests
     Public Sub TcpPollConnectsAndMatchesGreeting()
         Using server As New GreetingServer("220 ready")
             Assert.True(Outcome(New TcpCheck(New PollerTcpConfig With {.Port = server.Port()})).Successful)
-            Dim tcp As New PollerTcpConfig With {.Port = server.Port(), .WaitGreeting = True, .WaitTimeOut = 1, .MatchMode = 1, .MatchString = "200;220"}
+            Dim tcp As New PollerTcpConfig With {.Port = server.Port(), .WaitGreeting = True, .WaitTimeOut = 3, .MatchMode = 1, .MatchString = "200;220"}
             Assert.True(Outcome(New TcpCheck(tcp)).Successful)
             tcp.MatchString = "+OK"
             Assert.False(Outcome(New TcpCheck(tcp)).Successful)
