@@ -8,30 +8,17 @@ Imports System.Threading
 Public Class DnsUpdateTests
     ' Answers every message on 127.0.0.1:53: queries with NOERROR and no records, updates with Code.
     Private Class UpdateResponder
-        Implements IDisposable
+        Inherits DnsResponder
         Friend Code As Byte
         Friend ReadOnly Updates As New List(Of Byte())
-        Private ReadOnly _udp As New UdpClient(New IPEndPoint(System.Net.IPAddress.Loopback, 53))
 
         Friend Sub New(code As Byte)
             Me.Code = code
-            Dim serve As New Thread(Sub()
-                         Try
-                             Do
-                                 Dim remote As IPEndPoint = Nothing
-                                 Dim data = _udp.Receive(remote)
-                                 Dim isUpdate = (data(2) >> 3 And 15) = 5
-                                 If isUpdate Then SyncLock Updates : Updates.Add(data) : End SyncLock
-                                 _udp.Send(New Byte() {data(0), data(1), CByte(data(2) Or &H80), If(isUpdate, Me.Code, CByte(0)), 0, 0, 0, 0, 0, 0, 0, 0}, 12, remote)
-                             Loop
-                         Catch
-                         End Try
-                     End Sub) With {.IsBackground = True}
-            serve.Start()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _udp.Close()
+            Answer = Function(data)
+                         Dim isUpdate = (data(2) >> 3 And 15) = 5
+                         If isUpdate Then SyncLock Updates : Updates.Add(data) : End SyncLock
+                         Return New Byte() {data(0), data(1), CByte(data(2) Or &H80), If(isUpdate, Me.Code, CByte(0)), 0, 0, 0, 0, 0, 0, 0, 0}
+                     End Function
         End Sub
     End Class
 

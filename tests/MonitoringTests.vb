@@ -35,41 +35,6 @@ Public Class MonitoringTests
         End Sub
     End Class
 
-    ' Answers DNS queries on 127.0.0.1:53 (where DnsCheck asks) through Answer.
-    Private Class DnsResponder
-        Implements IDisposable
-        Friend Answer As Func(Of Byte(), Byte())
-        Private ReadOnly _udp As UdpClient
-
-        Friend Sub New()
-            Dim deadline = Date.UtcNow.AddSeconds(15)
-            Do
-                Try
-                    _udp = New UdpClient(New IPEndPoint(System.Net.IPAddress.Loopback, 53))
-                    Exit Do
-                Catch ex As SocketException When Date.UtcNow < deadline
-                    Thread.Sleep(250)
-                End Try
-            Loop
-            Dim serve As New Thread(Sub()
-                Try
-                    Do
-                        Dim remote As IPEndPoint = Nothing
-                        Dim query = _udp.Receive(remote)
-                        Dim reply = Volatile.Read(Answer)(query)
-                        _udp.Send(reply, reply.Length, remote)
-                    Loop
-                Catch
-                End Try
-            End Sub) With {.IsBackground = True}
-            serve.Start()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _udp.Close()
-        End Sub
-    End Class
-
     ' The reply to a query: response code, AA flag and records named by a pointer to the question.
     Private Shared Function Reply(query As Byte(), rcode As Integer, aa As Boolean, ParamArray records As Byte()()) As Byte()
         Dim data As New List(Of Byte)(query)
@@ -237,3 +202,37 @@ Public Class MonitoringTests
     End Sub
 End Class
 
+' Answers DNS messages on 127.0.0.1:53 (where DnsCheck and the DNS updater send) through Answer.
+Friend Class DnsResponder
+    Implements IDisposable
+    Friend Answer As Func(Of Byte(), Byte())
+    Private ReadOnly _udp As UdpClient
+
+    Friend Sub New()
+        Dim deadline = Date.UtcNow.AddSeconds(15)
+        Do
+            Try
+                _udp = New UdpClient(New IPEndPoint(System.Net.IPAddress.Loopback, 53))
+                Exit Do
+            Catch ex As SocketException When Date.UtcNow < deadline
+                Thread.Sleep(250)
+            End Try
+        Loop
+        Dim serve As New Thread(Sub()
+            Try
+                Do
+                    Dim remote As IPEndPoint = Nothing
+                    Dim query = _udp.Receive(remote)
+                    Dim reply = Volatile.Read(Answer)(query)
+                    _udp.Send(reply, reply.Length, remote)
+                Loop
+            Catch
+            End Try
+        End Sub) With {.IsBackground = True}
+        serve.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _udp.Close()
+    End Sub
+End Class

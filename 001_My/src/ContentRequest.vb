@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 ''' <summary>
 ''' Delivers an event as an HTTP request to the configured URL, judged by its success settings.
 ''' </summary>
@@ -14,31 +11,10 @@ Friend NotInheritable Class ContentRequest
     End Sub
 
     Friend Overrides Async Function SendAsync(ByVal item As LogEvent) As Task(Of CheckOutcome)
-        Dim result As New CheckOutcome
         Try
-            Dim request = CType(WebRequest.Create(MacroProcessor.ExpandMacros(_config.URL, item, True)), HttpWebRequest)
-            If _config.Authenticate Then request.Credentials = New NetworkCredential(_config.AuthID, _config.AuthPW)
-            request.KeepAlive = False
-            Dim response As HttpWebResponse
-            Try
-                response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-            Catch e As WebException When e.Status = WebExceptionStatus.ProtocolError
-                response = CType(e.Response, HttpWebResponse)
-            End Try
-            Dim body As String = String.Empty
-            If _config.Success.ReadsBody Then
-                Using reader As New StreamReader(response.GetResponseStream())
-                    body = Await reader.ReadToEndAsync()
-                End Using
-            End If
-            Dim errorText As String = String.Empty
-            result.Successful = _config.Success.Validate(response, body, errorText)
-            result.Message = errorText
-            response.Close()
+            Return Await aa.RequestAsync(_config, MacroProcessor.ExpandMacros(_config.URL, item, True), Threading.CancellationToken.None)
         Catch e As Exception
-            result.Successful = False
-            result.Message = e.Message
+            Return New CheckOutcome With {.Successful = False, .Message = e.Message}
         End Try
-        Return result
     End Function
 End Class

@@ -172,12 +172,20 @@ Friend NotInheritable Class aa
         Return MacroProcessor.ExpandMacros(template, evt, urlEncode)
     End Function
 
-    Public Async Function ExecuteAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
-        Dim request = CType(WebRequest.Create(ExpandTemplate(_config.URL, context, target, _address, True)), HttpWebRequest)
+    Public Function ExecuteAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
+        Return RequestAsync(_config, ExpandTemplate(_config.URL, context, target, _address, True), cancellationToken)
+    End Function
+
+    ''' <summary>
+    ''' One request to the URL with the settings' authentication, judged by their success rules
+    ''' (the DNS update and the HTTP notifier send it alike).
+    ''' </summary>
+    Friend Shared Async Function RequestAsync(ByVal config As BaseHttpConfig, ByVal url As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome)
+        Dim request = CType(WebRequest.Create(url), HttpWebRequest)
         request.Proxy = Nothing
         request.KeepAlive = False
-        If _config.Authenticate Then
-            request.Credentials = New NetworkCredential(_config.AuthID, _config.AuthPW)
+        If config.Authenticate Then
+            request.Credentials = New NetworkCredential(config.AuthID, config.AuthPW)
         End If
         Dim response As HttpWebResponse
         Using cancellationToken.Register(Sub() request.Abort())
@@ -190,14 +198,14 @@ Friend NotInheritable Class aa
         Dim result As New CheckOutcome
         Using response
             Dim body = String.Empty
-            If _config.Success.ReadsBody Then
+            If config.Success.ReadsBody Then
                 Using reader = New StreamReader(response.GetResponseStream(), Encoding.UTF8)
                     body = Await reader.ReadToEndAsync()
                 End Using
             End If
             result.Info = CStr(CInt(response.StatusCode)) & " " & response.StatusDescription
             Dim errorText = String.Empty
-            result.Successful = _config.Success.Validate(response, body, errorText)
+            result.Successful = config.Success.Validate(response, body, errorText)
             result.Message = errorText
         End Using
         Return result

@@ -17,11 +17,7 @@ Partial Friend NotInheritable Class MonitorService
 
     Friend Sub Start()
         If Me.Status = ProbeStatus.Disabled Then
-            Try
-                SqlCeCacheWriter.InsertPauseEvent(Me.Definition.ID, True)
-            Catch ex As Exception
-                TraceLog.Write(TraceLog.LogLevel.Warning, "History write failed: " & ex.Message, Me.Definition.Name)
-            End Try
+            SqlCeCacheWriter.TryWrite(Sub() SqlCeCacheWriter.InsertPauseEvent(Me.Definition.ID, True), Me.Definition.Name)
         End If
         Me.Status = ProbeStatus.Idle
         Me.Restart()
@@ -37,11 +33,7 @@ Partial Friend NotInheritable Class MonitorService
     ''' </summary>
     Friend Sub StopMonitoring()
         Me.Stop()
-        Try
-            SqlCeCacheWriter.InsertPauseEvent(Me.Definition.ID, False)
-        Catch ex As Exception
-            TraceLog.Write(TraceLog.LogLevel.Warning, "History write failed: " & ex.Message, Me.Definition.Name)
-        End Try
+        SqlCeCacheWriter.TryWrite(Sub() SqlCeCacheWriter.InsertPauseEvent(Me.Definition.ID, False), Me.Definition.Name)
     End Sub
 
     ''' <summary>
@@ -133,11 +125,7 @@ Partial Friend NotInheritable Class MonitorService
     End Function
 
     Private Sub WriteHistory(ByVal item As ItemState, ByVal outcome As CheckOutcome)
-        Try
-            SqlCeCacheWriter.InsertRequestLog(Me.Definition.ID, item._source.PollIP.ToIPAddress(), outcome)
-        Catch ex As Exception
-            TraceLog.Write(TraceLog.LogLevel.Warning, "History write failed: " & ex.Message, Me.Definition.Name)
-        End Try
+        SqlCeCacheWriter.TryWrite(Sub() SqlCeCacheWriter.InsertRequestLog(Me.Definition.ID, item._source.PollIP.ToIPAddress(), outcome), Me.Definition.Name)
     End Sub
 
     Private Sub SetLastResult()

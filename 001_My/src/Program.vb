@@ -42,7 +42,7 @@ Friend Module Program
         Catch ex As Exception
             TraceLog.Write(TraceLog.LogLevel.Warning, "History not available: " & ex.Message, Nothing)
         End Try
-        WriteStatusEvent(SqlCeCacheWriter.EventKind.SfoStart)
+        SqlCeCacheWriter.TryWrite(Sub() SqlCeCacheWriter.InsertStatusEvent(SqlCeCacheWriter.EventKind.SfoStart), Nothing)
         AppConfig.StartMonitors()
         If AppConfig.AppConfig.HttpEnable Then HttpApiServer.Start()
         If AppConfig.AppConfig.DnsServEnable Then DnsServer.Start()
@@ -57,20 +57,12 @@ Friend Module Program
         DnsServer.Stop()
         HttpApiServer.Stop(True)
         AppConfig.StopMonitors()
-        WriteStatusEvent(SqlCeCacheWriter.EventKind.SfoStop)
+        SqlCeCacheWriter.TryWrite(Sub() SqlCeCacheWriter.InsertStatusEvent(SqlCeCacheWriter.EventKind.SfoStop), Nothing)
         Try
             SqlCeCacheWriter.Shutdown()
         Catch ex As Exception
             TraceLog.Write(TraceLog.LogLevel.Warning, "History not closed: " & ex.Message, Nothing)
         End Try
         TraceLog.Write(TraceLog.LogLevel.Information, "Stopped", Nothing)
-    End Sub
-
-    Private Sub WriteStatusEvent(ByVal kind As SqlCeCacheWriter.EventKind)
-        Try
-            SqlCeCacheWriter.InsertStatusEvent(kind)
-        Catch ex As Exception
-            TraceLog.Write(TraceLog.LogLevel.Warning, "History write failed: " & ex.Message, Nothing)
-        End Try
     End Sub
 End Module

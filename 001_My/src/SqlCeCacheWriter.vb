@@ -229,4 +229,13 @@ Friend NotInheritable Class SqlCeCacheWriter
     End Sub
 #End Region
 
+    ' A write that fails is logged; the job that wrote goes on without its history.
+    Friend Shared Sub TryWrite(ByVal write As Action, ByVal source As String)
+        Try
+            write()
+        Catch ex As Exception
+            TraceLog.Write(TraceLog.LogLevel.Warning, "History write failed: " & ex.Message, source)
+        End Try
+    End Sub
+
 End Class

@@ -28,27 +28,17 @@ Partial Public NotInheritable Class TcpProbeClient
     Private Async Function vo(ByVal commandLine As String) As Task(Of OperationResult)
         Dim text = commandLine.Trim()
         Dim split = text.IndexOf(" "c)
-        Dim info = New ProcessStartInfo(If(split < 0, text, text.Substring(0, split)), If(split < 0, String.Empty, text.Substring(split + 1)))
-        info.UseShellExecute = False
-        info.CreateNoWindow = True
-        info.RedirectStandardOutput = True
-        info.RedirectStandardError = True
+        Dim session = New ProbeSession(If(split < 0, text, text.Substring(0, split)), If(split < 0, String.Empty, text.Substring(split + 1)), TimeSpan.FromSeconds(30))
         Try
-            Using process = System.Diagnostics.Process.Start(info)
-                Dim output = process.StandardOutput.ReadToEndAsync()
-                Dim errors = process.StandardError.ReadToEndAsync()
-                Await Task.WhenAny(Task.WhenAll(output, errors), Task.Delay(30000))
-                If Not process.WaitForExit(1000) Then
-                    process.Kill()
-                    Return OperationResult.Fail("no exit within 30 seconds")
-                End If
-                If process.ExitCode <> 0 Then
-                    Return OperationResult.Fail((output.Result & " " & errors.Result).Trim())
-                End If
-            End Using
+            Await session.afi()
+        Catch ex As TimeoutException
+            Return OperationResult.Fail("no exit within 30 seconds")
         Catch ex As Exception
             Return OperationResult.Fail(ex.Message)
         End Try
+        If session.aff() <> 0 Then
+            Return OperationResult.Fail((session.afg() & " " & session.afh()).Trim())
+        End If
         Return OperationResult.Success
     End Function
 End Class
