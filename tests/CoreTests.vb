@@ -132,4 +132,15 @@ Public Class CoreTests
         Assert.Throws(Of EndOfStreamException)(Function() reader.cac())
     End Function
 
+    <Fact>
+    Public Sub SyncContextRunsLaterPostsAfterACallbackThrows()
+        Dim context As New SingleThreadSyncContext()
+        Dim before = Threading.SynchronizationContext.Current
+        Assert.Throws(Of InvalidOperationException)(Sub() context.Post(Sub(state) Throw New InvalidOperationException(), Nothing))
+        Assert.Same(before, Threading.SynchronizationContext.Current)
+        Dim ran = False
+        context.Post(Sub(state) ran = True, Nothing)
+        Assert.True(ran)
+    End Sub
+
 End Class

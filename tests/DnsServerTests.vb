@@ -134,4 +134,39 @@ Public Class DnsServerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TcpSessionClosesWhenTheClientOrTheUpstreamCloses()
+        Dim upstream As New TcpListener(System.Net.IPAddress.Loopback, 0)
+        upstream.Start()
+        UseOptions(True, CType(upstream.LocalEndpoint, IPEndPoint).Port)
+        DnsServer.Start()
+        Try
+            Using client As New TcpClient()
+                client.Connect(System.Net.IPAddress.Loopback, AppConfig.AppConfig.DnsServPort)
+                client.ReceiveTimeout = 3000
+                client.Client.Shutdown(SocketShutdown.Send)
+                Assert.Equal(0, client.GetStream().Read(New Byte(0) {}, 0, 1))
+            End Using
+            ' the upstream reads the forwarded query, then closes
+            Dim closer = Task.Run(Sub()
+                                      Using peer = upstream.AcceptSocket()
+                                          peer.Receive(New Byte(511) {})
+                                      End Using
+                                  End Sub)
+            Using client As New TcpClient()
+                client.Connect(System.Net.IPAddress.Loopback, AppConfig.AppConfig.DnsServPort)
+                client.ReceiveTimeout = 3000
+                Dim forwarded = Query(3, "other.test", 1, True)
+                Dim frame As New List(Of Byte) From {0, CByte(forwarded.Length)}
+                frame.AddRange(forwarded)
+                client.GetStream().Write(frame.ToArray(), 0, frame.Count)
+                Assert.True(closer.Wait(3000))
+                Assert.Equal(0, client.GetStream().Read(New Byte(0) {}, 0, 1))
+            End Using
+        Finally
+            DnsServer.Stop()
+            upstream.Stop()
+        End Try
+    End Sub
+
 End Class

@@ -109,11 +109,11 @@ Friend NotInheritable Class CommandRunner
             _service.bvd(statusEvent)
         End If
 
-        _state.SetStatus(True, Nothing)
+        _state.SetStatus(success, Nothing)
         ' The broadcast follows SetStatus so that listeners receive the updated state.
         SessionRegistry.BroadcastEvent(_service.Definition.ID, _definition.Host, _state)
 
-        _service.bvh(True)
+        _service.bvh(success)
     End Sub
     ''' <summary>
     ''' _addresses(0) must exist because it decides the IPv6 flag passed on.

@@ -251,7 +251,7 @@ Partial Public NotInheritable Class DnsServer
                             ' flags changed.
                             buffer(3) = 5
                             Try
-                                _receiveSocket.BeginSendTo(buffer, 0, result.ReceivedBytes, SocketFlags.None, result.RemoteEndPoint, Nothing, Nothing)
+                                _receiveSocket.BeginSendTo(ByteUtils.Slice(buffer, 0, result.ReceivedBytes), 0, result.ReceivedBytes, SocketFlags.None, result.RemoteEndPoint, Nothing, Nothing)
                             Catch
                             End Try
                         End If
@@ -306,7 +306,7 @@ Partial Public NotInheritable Class DnsServer
                         Try
                             ' The reply goes out from the listen socket, so the client gets it
                             ' from the address it queried.
-                            _receiveSocket.BeginSendTo(buffer, 0, count, SocketFlags.None, pending._clientEndPoint, Nothing, Nothing)
+                            _receiveSocket.BeginSendTo(ByteUtils.Slice(buffer, 0, count), 0, count, SocketFlags.None, pending._clientEndPoint, Nothing, Nothing)
                         Catch
                         End Try
                     End If

@@ -23,15 +23,15 @@ Public NotInheritable Class MacroProcessor
                 _isRunning = True
 
                 Do While _pending.Count > 0
-                    Dim current As LogEvent
-                    SyncLock Me
-                        current = _pending.Dequeue
-                    End SyncLock
-
                     Dim channel = _sender.bh
                     ' When no channel is available, the loop stops and the events still pending
                     ' wait for the next call.
                     If channel Is Nothing Then Exit Do
+
+                    Dim current As LogEvent
+                    SyncLock Me
+                        current = _pending.Dequeue
+                    End SyncLock
 
                     ' Each event gets up to 60 delivery attempts.
                     For attempt As Integer = 1 To 60

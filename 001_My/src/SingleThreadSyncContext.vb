@@ -30,7 +30,16 @@ Friend NotInheritable Class SingleThreadSyncContext
         ' queue.
         System.Threading.SynchronizationContext.SetSynchronizationContext(Me)
         While True
-            item._callback(item._state)
+            Try
+                item._callback(item._state)
+            Catch
+                ' A callback that throws ends this run as an empty queue does, so later posts run.
+                SyncLock Me
+                    System.Threading.SynchronizationContext.SetSynchronizationContext(previousContext)
+                    _isRunning = False
+                End SyncLock
+                Throw
+            End Try
 
             SyncLock Me
                 ' Shutdown discards the remaining queued callbacks, and the previous context is

@@ -101,7 +101,7 @@ Partial Public NotInheritable Class TcpProbeClient
         buffer = writer.ToArray()
 
         Try
-            socket.BeginSend(buffer, 0, buffer.Length, SocketFlags.None, Nothing, Nothing)
+            Await VarIntReader.SendAsync(socket, buffer, 0, buffer.Length)
         Catch ex As Exception
             result.Message = StringResolver.ResolveString(1776929814) + ex.Message
             GoTo CloseSocket
@@ -130,8 +130,8 @@ Partial Public NotInheritable Class TcpProbeClient
             GoTo CloseSocket
         End Try
 
-        ' Status byte: 0 success, 3 carries UTF-8 text after it. Unlisted values leave failure
-        ' with no message.
+        ' Status byte: 0 success, 3 carries UTF-8 text after it. Unlisted values fail with the
+        ' status in the message.
         Select Case buffer(0)
             Case 0
                 result.Successful = True
@@ -141,7 +141,7 @@ Partial Public NotInheritable Class TcpProbeClient
                 result.Message = StringResolver.ResolveString(1776930209)
             Case 3
                 result.Message = Encoding.UTF8.GetString(buffer, 1, buffer.Length - 1)
-            Case 4
+            Case Else
                 result.Message = StringResolver.ResolveString(1776930294) + CStr(buffer(0)) + StringResolver.ResolveString(1776933550)
         End Select
 
