@@ -16,11 +16,11 @@ Partial Friend Class ProbeEvaluator
         Try
             ' ask the test to check a value
             If qc.WaitForExit OrElse expectDone Then
-                Await session.afi()
+                Await session.RunAsync()
             Else
                 ' Started but not awaited, so this method returns before the probe finishes and
                 ' sees none of its result.
-                Dim pending = session.afi()
+                Dim pending = session.RunAsync()
             End If
         Catch ex As ProbeSession.ProbeSessionException
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931780) + ex.InnerException.Message}
@@ -39,7 +39,7 @@ Partial Friend Class ProbeEvaluator
         If qc.WaitForExit Then
 
             ' first lets get the target string
-            Dim text = session.afg()
+            Dim text = session.GetOutput()
             Dim value = text
 
             ' Keep only the text before the first of either marker. The full text is still used
@@ -66,7 +66,7 @@ Partial Friend Class ProbeEvaluator
                 builder.Append(If(index < 32 OrElse index > 126, "?"c, value(i)))
             Next
 
-            result.Info = StringResolver.ResolveString(1776931655) + CStr(session.aff()) + If(builder.Length > 0, StringResolver.ResolveString(1776934070) + builder.ToString(), String.Empty)
+            result.Info = StringResolver.ResolveString(1776931655) + CStr(session.GetExitCode()) + If(builder.Length > 0, StringResolver.ResolveString(1776934070) + builder.ToString(), String.Empty)
 
             ' qc.ExitCodeComp picks the numeric rule against qc.ExitCodeCompTo: 0 always passes, 1 equal, 2 not equal,
             ' 3 greater, 4 less. Any other value keeps the True set above.
@@ -75,16 +75,16 @@ Partial Friend Class ProbeEvaluator
                     result.Successful = True
 
                 Case 1
-                    result.Successful = (session.aff() = qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() = qc.ExitCodeCompTo)
 
                 Case 2
-                    result.Successful = Not (session.aff() = qc.ExitCodeCompTo)
+                    result.Successful = Not (session.GetExitCode() = qc.ExitCodeCompTo)
 
                 Case 3
-                    result.Successful = (session.aff() > qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() > qc.ExitCodeCompTo)
 
                 Case 4
-                    result.Successful = (session.aff() < qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() < qc.ExitCodeCompTo)
             End Select
 
             If Not result.Successful Then
@@ -117,7 +117,7 @@ Partial Friend Class ProbeEvaluator
 
         ' This replaces the summary built above.
         If expectDone Then
-            result.Info = StringResolver.ResolveString(1776934082) + CStr(session.aff()) + StringResolver.ResolveString(1776933924) + session.afg() + StringResolver.ResolveString(1776933902) + session.afh()
+            result.Info = StringResolver.ResolveString(1776934082) + CStr(session.GetExitCode()) + StringResolver.ResolveString(1776933924) + session.GetOutput() + StringResolver.ResolveString(1776933902) + session.GetErrorOutput()
         End If
 
         Return result

@@ -24,7 +24,7 @@ Friend NotInheritable Class ProbeSession
         _timeout = timeout
     End Sub
 
-    Friend Async Function afi() As Task
+    Friend Async Function RunAsync() As Task
         Dim process As New Process()
         process.StartInfo = New ProcessStartInfo(_file, If(_arguments, String.Empty)) With {
             .UseShellExecute = False, .CreateNoWindow = True,
@@ -52,15 +52,15 @@ Friend NotInheritable Class ProbeSession
         process.Dispose()
     End Function
 
-    Friend Function aff() As Integer
+    Friend Function GetExitCode() As Integer
         Return _exitCode
     End Function
 
-    Friend Function afg() As String
+    Friend Function GetOutput() As String
         Return _output
     End Function
 
-    Friend Function afh() As String
+    Friend Function GetErrorOutput() As String
         Return _error
     End Function
 End Class

@@ -30,14 +30,14 @@ Partial Public NotInheritable Class TcpProbeClient
         Dim split = text.IndexOf(" "c)
         Dim session = New ProbeSession(If(split < 0, text, text.Substring(0, split)), If(split < 0, String.Empty, text.Substring(split + 1)), TimeSpan.FromSeconds(30))
         Try
-            Await session.afi()
+            Await session.RunAsync()
         Catch ex As TimeoutException
             Return OperationResult.Fail("no exit within 30 seconds")
         Catch ex As Exception
             Return OperationResult.Fail(ex.Message)
         End Try
-        If session.aff() <> 0 Then
-            Return OperationResult.Fail((session.afg() & " " & session.afh()).Trim())
+        If session.GetExitCode() <> 0 Then
+            Return OperationResult.Fail((session.GetOutput() & " " & session.GetErrorOutput()).Trim())
         End If
         Return OperationResult.Success
     End Function

@@ -13,7 +13,7 @@ Friend NotInheritable Class jy
 
     Friend Overrides Async Function SendAsync(ByVal item As LogEvent) As Task(Of CheckOutcome)
         Try
-            Await New ProbeSession(_config.ExecFile, MacroProcessor.ExpandMacros(_config.ExecArgs, item, False), If(_config.WaitForExit, TimeSpan.FromSeconds(_config.WaitTime), TimeSpan.Zero)).afi()
+            Await New ProbeSession(_config.ExecFile, MacroProcessor.ExpandMacros(_config.ExecArgs, item, False), If(_config.WaitForExit, TimeSpan.FromSeconds(_config.WaitTime), TimeSpan.Zero)).RunAsync()
         Catch ex As Exception
             Return New CheckOutcome With {.Successful = False, .Message = ex.Message}
         End Try
