@@ -6,7 +6,7 @@ Imports System.Text
 Public Class NotificationTests
 
     Private Shared Function NewEvent(ByVal severity As EventSeverity) As LogEvent
-        Return New LogEvent With {.Severity = severity, .Message = "server down", .agu = "set one", .agx = "web1"}
+        Return New LogEvent With {.Severity = severity, .Message = "server down", .ServerSetName = "set one", .ServerName = "web1"}
     End Function
 
     Private Shared Function Handler(ByVal method As SfoConfig.NotifyMethod, ByVal config As IConfig) As SfoConfig.NotifyHandler
@@ -75,7 +75,7 @@ Public Class NotificationTests
             Dim entry = File.ReadAllText(logs(0))
             Assert.Contains("InstanceID: 102", entry)
             Assert.Contains("EntryType: 2", entry)
-            Assert.Contains(evt.ahd(), entry)
+            Assert.Contains(evt.GetSummary(), entry)
         Finally
             Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
@@ -146,7 +146,7 @@ Public Class NotificationTests
         Dim recovered = NewEvent(EventSeverity.Warning)
         MacroProcessor.Dispatch(recovered, h)
         MacroProcessor.Dispatch(NewEvent(EventSeverity.Error), h)
-        Assert.Equal({recovered.ahd(), NewEvent(EventSeverity.Error).ahd()}, sender.Delivered)
+        Assert.Equal({recovered.GetSummary(), NewEvent(EventSeverity.Error).GetSummary()}, sender.Delivered)
     End Sub
 
     <Fact>
@@ -156,6 +156,6 @@ Public Class NotificationTests
         Dim evt = NewEvent(EventSeverity.Information)
         MacroProcessor.Dispatch(evt, h)
         Assert.Equal(2, sender.Attempts)
-        Assert.Equal({evt.ahd()}, sender.Delivered)
+        Assert.Equal({evt.GetSummary()}, sender.Delivered)
     End Sub
 End Class

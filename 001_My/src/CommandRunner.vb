@@ -99,12 +99,12 @@ Friend NotInheritable Class CommandRunner
         ' status from before this report.
         If _state._status = p.Rejected Then
             Dim statusEvent = New LogEvent
-            statusEvent.agv = _service.Definition.ID
-            statusEvent.agu = _service.Definition.Name
+            statusEvent.ServerSetId = _service.Definition.ID
+            statusEvent.ServerSetName = _service.Definition.Name
             statusEvent.Severity = EventSeverity.Recovery
             statusEvent.Message = If(success, StringResolver.ResolveString(1776926922), StringResolver.ResolveString(1776926967))
-            statusEvent.aha = _definition.Host
-            statusEvent.ahb = _state._endpoint
+            statusEvent.DnsServerHost = _definition.Host
+            statusEvent.HostName = _state._endpoint
 
             _service.bvd(statusEvent)
         End If

@@ -168,7 +168,7 @@ Friend NotInheritable Class aa
     ''' host name and the DNS server.
     ''' </summary>
     Friend Shared Function ExpandTemplate(ByVal template As String, ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal server As IpAddress, ByVal urlEncode As Boolean) As String
-        Dim evt = New LogEvent With {.agw = context._targets(0), .agy = target, .aha = New ObjectReference(server), .ahb = context._endpoint}
+        Dim evt = New LogEvent With {.ServerAddress = context._targets(0), .Detail = target, .DnsServerHost = New ObjectReference(server), .HostName = context._endpoint}
         Return MacroProcessor.ExpandMacros(template, evt, urlEncode)
     End Function
 

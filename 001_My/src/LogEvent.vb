@@ -16,37 +16,37 @@ End Enum
 Friend NotInheritable Class LogEvent
     Friend Severity As EventSeverity
     Friend Message As String
-    Friend agu As String
-    Friend agv As Guid
-    Friend agw As IpAddress
-    Friend agx As String
-    Friend agy As String
-    Friend agz As Date = Date.UtcNow
-    Friend aha As ObjectReference
-    Friend ahb As DnsName
+    Friend ServerSetName As String
+    Friend ServerSetId As Guid
+    Friend ServerAddress As IpAddress
+    Friend ServerName As String
+    Friend Detail As String
+    Friend CreatedUtc As Date = Date.UtcNow
+    Friend DnsServerHost As ObjectReference
+    Friend HostName As DnsName
 
-    Friend Function ahc() As String
-        Return agz.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")
+    Friend Function GetTimeText() As String
+        Return CreatedUtc.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")
     End Function
 
-    Friend Function ahd() As String
-        Return If(agu Is Nothing, "", agu & ": ") & dt.apa(CInt(Severity)) & " - " & Message
+    Friend Function GetSummary() As String
+        Return If(ServerSetName Is Nothing, "", ServerSetName & ": ") & SeverityNames.GetName(CInt(Severity)) & " - " & Message
     End Function
 
-    Friend Function ahe() As String
+    Friend Function GetDetails() As String
         Dim text As New System.Text.StringBuilder
-        text.AppendLine("Time: " & ahc())
-        If agu IsNot Nothing Then text.AppendLine("Server set: " & agu & " (" & agv.ToString() & ")")
-        If agw IsNot Nothing OrElse agx IsNot Nothing Then text.AppendLine("Server: " & agx & If(agw Is Nothing, "", " [" & agw.ToString() & "]"))
-        If aha IsNot Nothing Then text.AppendLine("DNS server: " & aha.ToDisplayName(False))
-        If ahb IsNot Nothing Then text.AppendLine("Host name: " & ahb.ToString(False))
-        If agy IsNot Nothing Then text.AppendLine(agy)
+        text.AppendLine("Time: " & GetTimeText())
+        If ServerSetName IsNot Nothing Then text.AppendLine("Server set: " & ServerSetName & " (" & ServerSetId.ToString() & ")")
+        If ServerAddress IsNot Nothing OrElse ServerName IsNot Nothing Then text.AppendLine("Server: " & ServerName & If(ServerAddress Is Nothing, "", " [" & ServerAddress.ToString() & "]"))
+        If DnsServerHost IsNot Nothing Then text.AppendLine("DNS server: " & DnsServerHost.ToDisplayName(False))
+        If HostName IsNot Nothing Then text.AppendLine("Host name: " & HostName.ToString(False))
+        If Detail IsNot Nothing Then text.AppendLine(Detail)
         Return text.ToString()
     End Function
 End Class
 
-Friend NotInheritable Class dt
-    Friend Shared Function apa(ByVal severity As Integer) As String
+Friend NotInheritable Class SeverityNames
+    Friend Shared Function GetName(ByVal severity As Integer) As String
         Return CType(severity, EventSeverity).ToString()
     End Function
 End Class

@@ -15,7 +15,7 @@ Friend MustInherit Class LoggingProvider
         End Get
     End Property
 
-    Friend Async Function bi(ByVal item As LogEvent, ByVal message As String, ByVal detail As String, ByVal severityName As String, ByVal sourceName As String, ByVal serviceId As String, ByVal eventId As String, ByVal category As String, ByVal targetName As String, ByVal hostName As String, ByVal timestamp As String, ByVal summary As String, ByVal note As String, ByVal summaryCopy As String) As Task(Of Boolean)
+    Friend Async Function bi(ByVal item As LogEvent, ByVal message As String, ByVal detail As String, ByVal severityName As String, ByVal setName As String, ByVal setId As String, ByVal serverAddress As String, ByVal serverName As String, ByVal dnsServer As String, ByVal hostName As String, ByVal timestamp As String, ByVal summary As String, ByVal note As String, ByVal summaryCopy As String) As Task(Of Boolean)
         _header = message
         _body = detail
         _severity = item.Severity

@@ -60,27 +60,27 @@ Public NotInheritable Class MacroProcessor
                             encode = Function(value) value
                         End If
 
-                        ' The values must follow the parameter order of bi. The summary agt is
+                        ' The values must follow the parameter order of bi. The summary Message is
                         ' passed twice, and missing fields fall back to a resolved default string.
-                        Dim message As String = encode(current.ahd())
-                        Dim detail = encode(current.ahe())
-                        Dim severityName = encode(dt.apa(CInt(current.Severity)))
-                        Dim sourceName = encode(If(current.agu, StringResolver.ResolveString(1776930702)))
-                        Dim serviceId = encode(current.agv.ToString)
-                        Dim eventId = encode(If(current.agw Is Nothing, StringResolver.ResolveString(1776930702), current.agw.ToString))
-                        Dim category = encode(If(current.agx, StringResolver.ResolveString(1776930702)))
-                        Dim targetName = encode(If(current.aha Is Nothing, StringResolver.ResolveString(1776930702), current.aha.ToDisplayName(False)))
-                        Dim hostName = encode(If(current.ahb Is Nothing, StringResolver.ResolveString(1776930702), current.ahb.ToString(False)))
-                        Dim timestamp = encode(current.ahc())
+                        Dim message As String = encode(current.GetSummary())
+                        Dim detail = encode(current.GetDetails())
+                        Dim severityName = encode(SeverityNames.GetName(CInt(current.Severity)))
+                        Dim setName = encode(If(current.ServerSetName, StringResolver.ResolveString(1776930702)))
+                        Dim setId = encode(current.ServerSetId.ToString)
+                        Dim serverAddress = encode(If(current.ServerAddress Is Nothing, StringResolver.ResolveString(1776930702), current.ServerAddress.ToString))
+                        Dim serverName = encode(If(current.ServerName, StringResolver.ResolveString(1776930702)))
+                        Dim dnsServer = encode(If(current.DnsServerHost Is Nothing, StringResolver.ResolveString(1776930702), current.DnsServerHost.ToDisplayName(False)))
+                        Dim hostName = encode(If(current.HostName Is Nothing, StringResolver.ResolveString(1776930702), current.HostName.ToString(False)))
+                        Dim timestamp = encode(current.GetTimeText())
                         Dim summary = encode(If(current.Message, StringResolver.ResolveString(1776930702)))
-                        Dim note = encode(If(current.agy, StringResolver.ResolveString(1776930702)))
+                        Dim note = encode(If(current.Detail, StringResolver.ResolveString(1776930702)))
                         Dim summaryCopy = encode(If(current.Message, StringResolver.ResolveString(1776930702)))
 
                         ' Any exception counts as a failed attempt. After the 60th failure, the
                         ' event goes to the back of the queue and is retried after the others.
                         Dim delivered As Boolean
                         Try
-                            delivered = Await channel.bi(current, message, detail, severityName, sourceName, serviceId, eventId, category, targetName, hostName, timestamp, summary, note, summaryCopy)
+                            delivered = Await channel.bi(current, message, detail, severityName, setName, setId, serverAddress, serverName, dnsServer, hostName, timestamp, summary, note, summaryCopy)
                         Catch ex As System.Exception
                             delivered = False
                         End Try
@@ -104,7 +104,7 @@ Public NotInheritable Class MacroProcessor
 
     ''' <summary>
     ''' Placeholders are replaced one after another. A value that contains a later placeholder is
-    ''' therefore replaced again, and agt fills two placeholders.
+    ''' therefore replaced again, and Message fills two placeholders.
     ''' </summary>
     Friend Shared Function ExpandMacros(ByVal template As String, ByVal evt As LogEvent, ByVal urlEncode As Boolean) As String
         Dim encode As Func(Of String, String) = Nothing
@@ -117,20 +117,20 @@ Public NotInheritable Class MacroProcessor
         End If
 
         ' Replace literal variables.
-        template = template.Replace(StringResolver.ResolveString(1776937219), encode(evt.ahd()))
-        template = template.Replace(StringResolver.ResolveString(1776937342), encode(evt.ahe()))
-        template = template.Replace(StringResolver.ResolveString(1776937322), encode(dt.apa(CInt(evt.Severity))))
-        template = template.Replace(StringResolver.ResolveString(1776937304), encode(If(evt.agu, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937219), encode(evt.GetSummary()))
+        template = template.Replace(StringResolver.ResolveString(1776937342), encode(evt.GetDetails()))
+        template = template.Replace(StringResolver.ResolveString(1776937322), encode(SeverityNames.GetName(CInt(evt.Severity))))
+        template = template.Replace(StringResolver.ResolveString(1776937304), encode(If(evt.ServerSetName, StringResolver.ResolveString(1776930702))))
 
-        template = template.Replace(StringResolver.ResolveString(1776937650), encode(evt.agv.ToString))
-        template = template.Replace(StringResolver.ResolveString(1776937646), encode(If(evt.agw Is Nothing, StringResolver.ResolveString(1776930702), evt.agw.ToString)))
-        template = template.Replace(StringResolver.ResolveString(1776937629), encode(If(evt.agx, StringResolver.ResolveString(1776930702))))
-        template = template.Replace(StringResolver.ResolveString(1776937715), encode(If(evt.aha Is Nothing, StringResolver.ResolveString(1776930702), evt.aha.ToDisplayName(False))))
-        template = template.Replace(StringResolver.ResolveString(1776937697), encode(If(evt.ahb Is Nothing, StringResolver.ResolveString(1776930702), evt.ahb.ToString(False))))
-        template = template.Replace(StringResolver.ResolveString(1776937693), encode(evt.ahc()))
+        template = template.Replace(StringResolver.ResolveString(1776937650), encode(evt.ServerSetId.ToString))
+        template = template.Replace(StringResolver.ResolveString(1776937646), encode(If(evt.ServerAddress Is Nothing, StringResolver.ResolveString(1776930702), evt.ServerAddress.ToString)))
+        template = template.Replace(StringResolver.ResolveString(1776937629), encode(If(evt.ServerName, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937715), encode(If(evt.DnsServerHost Is Nothing, StringResolver.ResolveString(1776930702), evt.DnsServerHost.ToDisplayName(False))))
+        template = template.Replace(StringResolver.ResolveString(1776937697), encode(If(evt.HostName Is Nothing, StringResolver.ResolveString(1776930702), evt.HostName.ToString(False))))
+        template = template.Replace(StringResolver.ResolveString(1776937693), encode(evt.GetTimeText()))
 
         template = template.Replace(StringResolver.ResolveString(1776937674), encode(If(evt.Message, StringResolver.ResolveString(1776930702))))
-        template = template.Replace(StringResolver.ResolveString(1776937510), encode(If(evt.agy, StringResolver.ResolveString(1776930702))))
+        template = template.Replace(StringResolver.ResolveString(1776937510), encode(If(evt.Detail, StringResolver.ResolveString(1776930702))))
         template = template.Replace(StringResolver.ResolveString(1776937503), encode(If(evt.Message, StringResolver.ResolveString(1776930702))))
 
         Return template

@@ -156,8 +156,8 @@ Partial Friend NotInheritable Class MonitorService
     End Function
 
     Private Function MakeEvent(ByVal item As ItemState, ByVal severity As EventSeverity, ByVal message As String) As LogEvent
-        Return New LogEvent With {.Severity = severity, .Message = message, .agu = Me.Definition.Name, .agv = Me.Definition.ID,
-            .agw = item._source.PublicIP, .agx = item._source.DisplayName}
+        Return New LogEvent With {.Severity = severity, .Message = message, .ServerSetName = Me.Definition.Name, .ServerSetId = Me.Definition.ID,
+            .ServerAddress = item._source.PublicIP, .ServerName = item._source.DisplayName}
     End Function
 
     Friend Function GetStatus(ByVal full As Boolean) As JhsObject

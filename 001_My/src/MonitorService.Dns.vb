@@ -143,7 +143,7 @@ Partial Friend NotInheritable Class MonitorService
         Logger.ape(Definition.ID, server.Host, state._endpoint)
         Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._endpoint), .Level = If(kind = jb.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
         If Not wasRejected Then
-            bvd(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .agu = Definition.Name, .agv = Definition.ID, .agy = reason, .aha = server.Host, .ahb = state._endpoint})
+            bvd(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._endpoint})
         End If
         SessionRegistry.BroadcastEvent(Definition.ID, server.Host, state)
         bvh(False)
