@@ -85,7 +85,7 @@ Friend NotInheritable Class CommandRunner
             target = _definition.Host.GetLocation.mc & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
         End If
 
-        Logger.ape(_service.Definition.ID, _definition.Host, _state._endpoint)
+        Logger.RemoveProblem(_service.Definition.ID, _definition.Host, _state._endpoint)
 
         If success Then
             ' _addresses must hold at least one entry, because its first address picks the text
@@ -106,19 +106,19 @@ Friend NotInheritable Class CommandRunner
             statusEvent.DnsServerHost = _definition.Host
             statusEvent.HostName = _state._endpoint
 
-            _service.bvd(statusEvent)
+            _service.NotifyEvent(statusEvent)
         End If
 
         _state.SetStatus(success, Nothing)
         ' The broadcast follows SetStatus so that listeners receive the updated state.
         SessionRegistry.BroadcastEvent(_service.Definition.ID, _definition.Host, _state)
 
-        _service.bvh(success)
+        _service.DnsUpdateFinished(success)
     End Sub
     ''' <summary>
     ''' _addresses(0) must exist because it decides the IPv6 flag passed on.
     ''' </summary>
     Friend Sub ForwardRequest(ByVal request As String, ByVal kind As jb, ByVal detail As String)
-        _service.bve(_definition, _address, _addresses(0).GetIpVersion = 6, kind, request, _state, detail)
+        _service.ReportDnsFailure(_definition, _address, _addresses(0).GetIpVersion = 6, kind, request, _state, detail)
     End Sub
 End Class

@@ -50,7 +50,7 @@ Friend NotInheritable Class Logger
     End Function
 
     ''' <summary>Removes the problem kept under this key: it is over.</summary>
-    Public Shared Sub ape(ByVal setId As Guid, ByVal host As ObjectReference, ByVal name As DnsName)
+    Public Shared Sub RemoveProblem(ByVal setId As Guid, ByVal host As ObjectReference, ByVal name As DnsName)
         Dim key As String = MakeKey(setId, host, name)
         RemoveWhere(Function(entry) entry.Key = key, True)
     End Sub

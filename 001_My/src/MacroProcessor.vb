@@ -23,7 +23,7 @@ Public NotInheritable Class MacroProcessor
                 _isRunning = True
 
                 Do While _pending.Count > 0
-                    Dim channel = _sender.bh
+                    Dim channel = _sender.Channel
                     ' When no channel is available, the loop stops and the events still pending
                     ' wait for the next call.
                     If channel Is Nothing Then Exit Do
@@ -53,14 +53,14 @@ Public NotInheritable Class MacroProcessor
 
                         Dim encode As Func(Of String, String) = Nothing
 
-                        ' When bj is set, every field is URL-escaped.
-                        If channel.bj Then
+                        ' When UrlEncode is set, every field is URL-escaped.
+                        If channel.UrlEncode Then
                             encode = AddressOf UrlEscape
                         Else
                             encode = Function(value) value
                         End If
 
-                        ' The values must follow the parameter order of bi. The summary Message is
+                        ' The values must follow the parameter order of DeliverAsync. The summary Message is
                         ' passed twice, and missing fields fall back to a resolved default string.
                         Dim message As String = encode(current.GetSummary())
                         Dim detail = encode(current.GetDetails())
@@ -80,7 +80,7 @@ Public NotInheritable Class MacroProcessor
                         ' event goes to the back of the queue and is retried after the others.
                         Dim delivered As Boolean
                         Try
-                            delivered = Await channel.bi(current, message, detail, severityName, setName, setId, serverAddress, serverName, dnsServer, hostName, timestamp, summary, note, summaryCopy)
+                            delivered = Await channel.DeliverAsync(current, message, detail, severityName, setName, setId, serverAddress, serverName, dnsServer, hostName, timestamp, summary, note, summaryCopy)
                         Catch ex As System.Exception
                             delivered = False
                         End Try

@@ -146,9 +146,9 @@ Partial Friend NotInheritable Class MonitorService
         For Each item As ItemState In Me.Items
             If item._state = item._reported Then Continue For
             If item._state = ItemState.AlertLevel.Critical Then
-                Me.bvd(Me.MakeEvent(item, EventSeverity.Information, "Server down: " & item._outcome.Message))
+                Me.NotifyEvent(Me.MakeEvent(item, EventSeverity.Information, "Server down: " & item._outcome.Message))
             ElseIf item._state = ItemState.AlertLevel.Normal AndAlso item._reported = ItemState.AlertLevel.Critical Then
-                Me.bvd(Me.MakeEvent(item, EventSeverity.Warning, "Server up" & If(String.IsNullOrEmpty(item._outcome.Info), String.Empty, ": " & item._outcome.Info)))
+                Me.NotifyEvent(Me.MakeEvent(item, EventSeverity.Warning, "Server up" & If(String.IsNullOrEmpty(item._outcome.Info), String.Empty, ": " & item._outcome.Info)))
             End If
             item._reported = item._state
         Next

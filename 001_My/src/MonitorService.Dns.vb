@@ -61,13 +61,13 @@ Partial Friend NotInheritable Class MonitorService
                 Try
                     address = IpAddress.FromIPAddress((Await System.Net.Dns.GetHostAddressesAsync(server.Host.GetLocation().ToString(False)))(0))
                 Catch ex As Exception
-                    bve(server, Nothing, addresses(0).GetIpVersion() = 6, jb.Unreachable, ex.Message, state, Nothing)
+                    ReportDnsFailure(server, Nothing, addresses(0).GetIpVersion() = 6, jb.Unreachable, ex.Message, state, Nothing)
                     Return
                 End Try
             End If
             Await New CommandRunner(Me, server, address, state, addresses, token).RunAsync()
         Catch ex As Exception
-            bve(server, address, addresses(0).GetIpVersion() = 6, jb.Error, ex.Message, state, Nothing)
+            ReportDnsFailure(server, address, addresses(0).GetIpVersion() = 6, jb.Error, ex.Message, state, Nothing)
         Finally
             slots.Release()
         End Try
@@ -133,26 +133,26 @@ Partial Friend NotInheritable Class MonitorService
     ''' An update failed: the state turns Rejected, the problem is logged and kept as the current
     ''' one for this name and DNS server, and an event is raised when it was not failing already.
     ''' </summary>
-    Friend Sub bve(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As jb, ByVal request As String, ByVal state As ConnectionState, ByVal detail As String)
+    Friend Sub ReportDnsFailure(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As jb, ByVal request As String, ByVal state As ConnectionState, ByVal detail As String)
         Dim wasRejected = (state._status = p.Rejected)
         Dim reason = If(String.IsNullOrEmpty(detail), request, request & " (" & detail & ")")
         state.SetStatus(False, reason)
         Dim target = server.Host.ToDisplayName(False) & If(address Is Nothing OrElse server.Host.HasHandle, String.Empty, " (" & address.ToString() & ")")
         Dim text = "Could not update the " & If(ipv6, "AAAA", "A") & " records of " & state._endpoint.ToString(False) & " on " & target & ": " & reason
         TraceLog.Write(TraceLog.LogLevel.Warning, text, Definition.Name)
-        Logger.ape(Definition.ID, server.Host, state._endpoint)
+        Logger.RemoveProblem(Definition.ID, server.Host, state._endpoint)
         Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._endpoint), .Level = If(kind = jb.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
         If Not wasRejected Then
-            bvd(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._endpoint})
+            NotifyEvent(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._endpoint})
         End If
         SessionRegistry.BroadcastEvent(Definition.ID, server.Host, state)
-        bvh(False)
+        DnsUpdateFinished(False)
     End Sub
 
     ''' <summary>
     ''' One update is over: the sessions get the set's state, which holds the DNS status.
     ''' </summary>
-    Friend Sub bvh(ByVal success As Boolean)
+    Friend Sub DnsUpdateFinished(ByVal success As Boolean)
         SessionRegistry.BroadcastStateChange(Me)
     End Sub
 End Class

@@ -3,7 +3,7 @@ Partial Friend NotInheritable Class MonitorService
     ''' <summary>
     ''' Hands the event to the set's notifiers and, when the set uses them, to the default ones.
     ''' </summary>
-    Friend Sub bvd(ByVal evt As LogEvent)
+    Friend Sub NotifyEvent(ByVal evt As LogEvent)
         For Each handler As SfoConfig.NotifyHandler In Definition.Notifiers
             MacroProcessor.Dispatch(evt, handler)
         Next
