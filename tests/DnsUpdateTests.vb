@@ -42,7 +42,7 @@ Public Class DnsUpdateTests
     End Function
 
     Private Shared Function Status(monitor As MonitorService) As String
-        Return monitor.GetDnsStatus().Elements.Cast(Of JhsObject).Single().Members.Values.OfType(Of JhsString).First(Function(v) [Enum].IsDefined(GetType(p), v.Value)).Value
+        Return monitor.GetDnsStatus().Elements.Cast(Of JhsObject).Single().Members.Values.OfType(Of JhsString).First(Function(v) [Enum].IsDefined(GetType(UpdateStatus), v.Value)).Value
     End Function
 
     Private Shared Function ReadName(data As Byte(), ByRef position As Integer) As String
@@ -80,9 +80,9 @@ Public Class DnsUpdateTests
             position += 10
             Assert.Equal("hmac-sha256", ReadName(data, position))
             ' a result reported as failed leaves the name rejected
-            Dim state As New ConnectionState With {._endpoint = DnsName.Parse("www.example.test", True), ._status = p.Accepted}
+            Dim state As New ConnectionState With {._endpoint = DnsName.Parse("www.example.test", True), ._status = UpdateStatus.Accepted}
             Call New CommandRunner(monitor, monitor.Definition.DnsServers(0), IpAddress.Parse("127.0.0.1"), state, {IpAddress.Parse("127.0.0.1")}, CancellationToken.None).ReportResult(False)
-            Assert.Equal(p.Rejected, state._status)
+            Assert.Equal(UpdateStatus.Rejected, state._status)
         End Using
     End Sub
 

@@ -30,11 +30,11 @@ Friend NotInheritable Class CommandRunner
             Select Case _definition.Method
                 Case SfoConfig.DnsUpdateMethod.DNS
                     ' The aks payload must be of the type matching akr, or DirectCast throws.
-                    _handler = New s(address, DirectCast(definition.MethodConfig, DnsUpdaterDnsConfig))
+                    _handler = New DnsUpdateHandler(address, DirectCast(definition.MethodConfig, DnsUpdaterDnsConfig))
                 Case SfoConfig.DnsUpdateMethod.Http
-                    _handler = New aa(address, DirectCast(definition.MethodConfig, BaseHttpConfig))
+                    _handler = New HttpUpdateHandler(address, DirectCast(definition.MethodConfig, BaseHttpConfig))
                 Case SfoConfig.DnsUpdateMethod.CmdLine
-                    _handler = New kb(address, DirectCast(definition.MethodConfig, PluginCmdLineConfig))
+                    _handler = New CmdLineUpdateHandler(address, DirectCast(definition.MethodConfig, PluginCmdLineConfig))
                 Case SfoConfig.DnsUpdateMethod.MS
                     _handler = New TcpProbeClient(address, DirectCast(definition.MethodConfig, DnsUpdaterMsConfig))
                 Case Else
@@ -54,7 +54,7 @@ Friend NotInheritable Class CommandRunner
         context._endpoint = _state._endpoint
         context._targets = _addresses
         context._index = _service.Definition.DnsRecTTL
-        Dim update = TryCast(_handler, s)
+        Dim update = TryCast(_handler, DnsUpdateHandler)
         If update IsNot Nothing Then update.UseEdns0 = _definition.UseEDNS0
         If Not _handler.IsReady() Then
             ReportResult(False)
@@ -63,17 +63,17 @@ Friend NotInheritable Class CommandRunner
         Dim outcome As CheckOutcome
         Try
             If _definition.Method = SfoConfig.DnsUpdateMethod.DNS OrElse _definition.Method = SfoConfig.DnsUpdateMethod.MS Then
-                context._source = Await s.FindZoneAsync(_address, _state._endpoint)
+                context._source = Await DnsUpdateHandler.FindZoneAsync(_address, _state._endpoint)
             End If
             outcome = Await _handler.ExecuteAsync(context, String.Join(" ", _addresses.Select(Function(address) address.ToString())), _cancellationToken)
         Catch ex As Exception
-            ForwardRequest(ex.Message, If(TypeOf ex Is TimeoutException OrElse TypeOf ex Is System.Net.Sockets.SocketException OrElse TypeOf ex Is System.Net.WebException, jb.Unreachable, jb.Error), Nothing)
+            ForwardRequest(ex.Message, If(TypeOf ex Is TimeoutException OrElse TypeOf ex Is System.Net.Sockets.SocketException OrElse TypeOf ex Is System.Net.WebException, UpdateFailure.Unreachable, UpdateFailure.Error), Nothing)
             Return
         End Try
         If outcome.Successful Then
             ReportResult(True)
         Else
-            ForwardRequest(outcome.Message, jb.Refused, outcome.Info)
+            ForwardRequest(outcome.Message, UpdateFailure.Refused, outcome.Info)
         End If
     End Function
     Friend Sub ReportResult(ByVal success As Boolean)
@@ -97,7 +97,7 @@ Friend NotInheritable Class CommandRunner
 
         ' This check must come before SetStatus below, which overwrites _status. So it sees the
         ' status from before this report.
-        If _state._status = p.Rejected Then
+        If _state._status = UpdateStatus.Rejected Then
             Dim statusEvent = New LogEvent
             statusEvent.ServerSetId = _service.Definition.ID
             statusEvent.ServerSetName = _service.Definition.Name
@@ -118,7 +118,7 @@ Friend NotInheritable Class CommandRunner
     ''' <summary>
     ''' _addresses(0) must exist because it decides the IPv6 flag passed on.
     ''' </summary>
-    Friend Sub ForwardRequest(ByVal request As String, ByVal kind As jb, ByVal detail As String)
+    Friend Sub ForwardRequest(ByVal request As String, ByVal kind As UpdateFailure, ByVal detail As String)
         _service.ReportDnsFailure(_definition, _address, _addresses(0).GetIpVersion = 6, kind, request, _state, detail)
     End Sub
 End Class

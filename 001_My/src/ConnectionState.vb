@@ -1,6 +1,6 @@
 Public NotInheritable Class ConnectionState
     Friend _endpoint As DnsName
-    Friend _status As p = p.Pending
+    Friend _status As UpdateStatus = UpdateStatus.Pending
     Friend _failureReason As String
     Friend _isPending As Boolean = True
     Friend _lastUpdated As Date = New Date(630822816000000000L)
@@ -13,11 +13,11 @@ Public NotInheritable Class ConnectionState
         _lastUpdated = Date.UtcNow
 
         If success Then
-            Me._status = p.Accepted
+            Me._status = UpdateStatus.Accepted
             Me._failureReason = Nothing
             Me._isPending = False
         Else
-            Me._status = p.Rejected
+            Me._status = UpdateStatus.Rejected
             Me._failureReason = reason
             Me._isPending = True
         End If
@@ -26,10 +26,10 @@ Public NotInheritable Class ConnectionState
     Friend Function ToRecord() As JhsObject
         Dim record As New JhsObject
         record.Add(StringResolver.ResolveString(1776940249), _endpoint.ToString(False))
-        record.Add(StringResolver.ResolveString(1776940238), jl.cyz(_status))
+        record.Add(StringResolver.ResolveString(1776940238), UpdateStatusText.Format(_status))
         ' The reason is written only for Rejected, matching the condition FromRecord uses to read
         ' it.
-        If _status = p.Rejected Then
+        If _status = UpdateStatus.Rejected Then
             record.Add(StringResolver.ResolveString(1776940081), _failureReason)
         End If
         Return record
@@ -39,8 +39,8 @@ Public NotInheritable Class ConnectionState
     ''' their current values.
     ''' </summary>
     Public Sub FromRecord(ByVal record As JhsObject)
-        _status = jl.cza(record, StringResolver.ResolveString(1776940238))
-        If _status = p.Rejected Then
+        _status = UpdateStatusText.Read(record, StringResolver.ResolveString(1776940238))
+        If _status = UpdateStatus.Rejected Then
             _failureReason = record.GetString(StringResolver.ResolveString(1776940081))
         End If
     End Sub

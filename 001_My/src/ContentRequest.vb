@@ -12,7 +12,7 @@ Friend NotInheritable Class ContentRequest
 
     Friend Overrides Async Function SendAsync(ByVal item As LogEvent) As Task(Of CheckOutcome)
         Try
-            Return Await aa.RequestAsync(_config, MacroProcessor.ExpandMacros(_config.URL, item, True), Threading.CancellationToken.None)
+            Return Await HttpUpdateHandler.RequestAsync(_config, MacroProcessor.ExpandMacros(_config.URL, item, True), Threading.CancellationToken.None)
         Catch e As Exception
             Return New CheckOutcome With {.Successful = False, .Message = e.Message}
         End Try

@@ -7,19 +7,19 @@ Imports System.Threading
 ''' <summary>
 ''' The state of one host name on one DNS server.
 ''' </summary>
-Public Enum p
+Public Enum UpdateStatus
     Pending
     Accepted
     Rejected
 End Enum
 
-Friend NotInheritable Class jl
-    Friend Shared Function cyz(ByVal status As p) As String
+Friend NotInheritable Class UpdateStatusText
+    Friend Shared Function Format(ByVal status As UpdateStatus) As String
         Return status.ToString()
     End Function
 
-    Friend Shared Function cza(ByVal record As JhsObject, ByVal key As String) As p
-        Return CType([Enum].Parse(GetType(p), record.GetString(key)), p)
+    Friend Shared Function Read(ByVal record As JhsObject, ByVal key As String) As UpdateStatus
+        Return CType([Enum].Parse(GetType(UpdateStatus), record.GetString(key)), UpdateStatus)
     End Function
 End Class
 
@@ -27,7 +27,7 @@ End Class
 ''' Why a DNS update failed: the DNS server answered no, it could not be reached, or the update
 ''' could not be run at all.
 ''' </summary>
-Friend Enum jb
+Friend Enum UpdateFailure
     Refused
     Unreachable
     [Error]
@@ -37,7 +37,7 @@ End Enum
 ''' DNS UPDATE (RFC 2136) over UDP to port 53 of the DNS server: deletes the name's A or AAAA
 ''' records and adds one per address, signed with TSIG when configured.
 ''' </summary>
-Friend NotInheritable Class s
+Friend NotInheritable Class DnsUpdateHandler
     Implements IRequestHandler
 
     Private ReadOnly _address As IpAddress
@@ -148,7 +148,7 @@ End Class
 ''' <summary>
 ''' DNS update by an HTTP request, judged by its success settings.
 ''' </summary>
-Friend NotInheritable Class aa
+Friend NotInheritable Class HttpUpdateHandler
     Implements IRequestHandler
 
     Private ReadOnly _address As IpAddress
@@ -215,7 +215,7 @@ End Class
 ''' <summary>
 ''' DNS update by a command line, judged like the command-line poll.
 ''' </summary>
-Friend NotInheritable Class kb
+Friend NotInheritable Class CmdLineUpdateHandler
     Inherits ProbeEvaluator
     Implements IRequestHandler
 
@@ -235,6 +235,6 @@ Friend NotInheritable Class kb
     End Function
 
     Public Function UpdateAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
-        Return PerformTest(aa.ExpandTemplate(qc.ExecArgs, context, target, _address, False), False)
+        Return PerformTest(HttpUpdateHandler.ExpandTemplate(qc.ExecArgs, context, target, _address, False), False)
     End Function
 End Class

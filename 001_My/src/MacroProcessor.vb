@@ -211,7 +211,7 @@ Public NotInheritable Class MacroProcessor
             Case SfoConfig.NotifyMethod.WinEvent
                 sender = New EventLogSink()
             Case SfoConfig.NotifyMethod.CmdLine
-                sender = New jy(DirectCast(subscriber.MethodConfig, PluginCmdLineConfig))
+                sender = New CmdLineSender(DirectCast(subscriber.MethodConfig, PluginCmdLineConfig))
             Case SfoConfig.NotifyMethod.Http
                 sender = New ContentRequest(DirectCast(subscriber.MethodConfig, BaseHttpConfig))
             Case Else

@@ -61,13 +61,13 @@ Partial Friend NotInheritable Class MonitorService
                 Try
                     address = IpAddress.FromIPAddress((Await System.Net.Dns.GetHostAddressesAsync(server.Host.GetLocation().ToString(False)))(0))
                 Catch ex As Exception
-                    ReportDnsFailure(server, Nothing, addresses(0).GetIpVersion() = 6, jb.Unreachable, ex.Message, state, Nothing)
+                    ReportDnsFailure(server, Nothing, addresses(0).GetIpVersion() = 6, UpdateFailure.Unreachable, ex.Message, state, Nothing)
                     Return
                 End Try
             End If
             Await New CommandRunner(Me, server, address, state, addresses, token).RunAsync()
         Catch ex As Exception
-            ReportDnsFailure(server, address, addresses(0).GetIpVersion() = 6, jb.Error, ex.Message, state, Nothing)
+            ReportDnsFailure(server, address, addresses(0).GetIpVersion() = 6, UpdateFailure.Error, ex.Message, state, Nothing)
         Finally
             slots.Release()
         End Try
@@ -133,15 +133,15 @@ Partial Friend NotInheritable Class MonitorService
     ''' An update failed: the state turns Rejected, the problem is logged and kept as the current
     ''' one for this name and DNS server, and an event is raised when it was not failing already.
     ''' </summary>
-    Friend Sub ReportDnsFailure(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As jb, ByVal request As String, ByVal state As ConnectionState, ByVal detail As String)
-        Dim wasRejected = (state._status = p.Rejected)
+    Friend Sub ReportDnsFailure(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As UpdateFailure, ByVal request As String, ByVal state As ConnectionState, ByVal detail As String)
+        Dim wasRejected = (state._status = UpdateStatus.Rejected)
         Dim reason = If(String.IsNullOrEmpty(detail), request, request & " (" & detail & ")")
         state.SetStatus(False, reason)
         Dim target = server.Host.ToDisplayName(False) & If(address Is Nothing OrElse server.Host.HasHandle, String.Empty, " (" & address.ToString() & ")")
         Dim text = "Could not update the " & If(ipv6, "AAAA", "A") & " records of " & state._endpoint.ToString(False) & " on " & target & ": " & reason
         TraceLog.Write(TraceLog.LogLevel.Warning, text, Definition.Name)
         Logger.RemoveProblem(Definition.ID, server.Host, state._endpoint)
-        Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._endpoint), .Level = If(kind = jb.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
+        Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._endpoint), .Level = If(kind = UpdateFailure.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
         If Not wasRejected Then
             NotifyEvent(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._endpoint})
         End If

@@ -2,7 +2,7 @@
 ''' Delivers an event by running a command line, its arguments filled from the event. Without
 ''' WaitForExit, starting the program counts as delivered.
 ''' </summary>
-Friend NotInheritable Class jy
+Friend NotInheritable Class CmdLineSender
     Inherits LoggingProvider
 
     Private _config As PluginCmdLineConfig
