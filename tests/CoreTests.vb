@@ -42,9 +42,9 @@ Public Class CoreTests
     <Fact>
     Public Sub DnsNameParsesAndRejects()
         Dim name = DnsName.Parse("www.Example.com.", False)
-        Assert.Equal(3, name.me())
+        Assert.Equal(3, name.LabelCount())
         Assert.Equal("www.Example.com", name.ToString())
-        Assert.Equal("www.Example.com.", name.mc())
+        Assert.Equal("www.Example.com.", name.ToFullName())
         Assert.True(DnsName.Parse("_sip._tcp.example.com", True) IsNot Nothing)
         Assert.True(DnsName.Parse("*.example.com", True) IsNot Nothing)
         Dim result As DnsName = Nothing
@@ -67,7 +67,7 @@ Public Class CoreTests
         Dim zone = DnsName.Parse("example.com.", True)
         Assert.True(host.IsSubNameOf(zone) AndAlso zone.IsSubNameOf(zone))
         Assert.False(zone.IsSubNameOf(host) OrElse host.IsSubNameOf(DnsName.Parse("ample.com", True)))
-        Assert.Equal("www", host.ni(0, host.me() - zone.me()).ToString())
+        Assert.Equal("www", host.SubName(0, host.LabelCount() - zone.LabelCount()).ToString())
         Assert.True(DnsName.Parse("EXAMPLE.com", True) = zone)
         Assert.Equal(New Byte() {1, 97, 2, 98, 99, 0}, DnsName.Parse("a.bc", True).ToWire())
     End Sub
@@ -116,7 +116,7 @@ Public Class CoreTests
         writer.WriteGuid(id)
         Dim data = writer.ToArray()
 
-        Dim reader As New hp(data)
+        Dim reader As New PacketReader(data)
         Assert.Equal("2001:db8::5", ObjectReference.Read(reader).ToFullName())
         Assert.Equal("Host.example.com.", ObjectReference.Read(reader).ToFullName())
         Dim rest = reader.Remaining()
@@ -129,7 +129,7 @@ Public Class CoreTests
         Assert.Equal(New Date(2024, 2, 29, 13, 14, 15), reader.ReadDate())
         Assert.Equal(id, reader.ReadGuid())
         Assert.Equal(0, reader.Remaining())
-        Assert.Throws(Of EndOfStreamException)(Function() reader.cac())
+        Assert.Throws(Of EndOfStreamException)(Function() reader.ReadByte())
     End Function
 
     <Fact>

@@ -55,8 +55,8 @@ Public Class GuiSessionTests
             Dim data As Byte() = frame.ToArray()
             stream.Write(data, 0, data.Length)
             message = ReadMessage(stream)
-            Dim reader As New hp(message)
-            Assert.Equal(CByte(MessageKind.Error), reader.cac())
+            Dim reader As New PacketReader(message)
+            Assert.Equal(CByte(MessageKind.Error), reader.ReadByte())
             Assert.NotEmpty(reader.ReadString())
 
             ' A licence key that does not decode is refused before any server is asked.
@@ -69,9 +69,9 @@ Public Class GuiSessionTests
             frame.WriteBytes(body)
             data = frame.ToArray()
             stream.Write(data, 0, data.Length)
-            reader = New hp(ReadMessage(stream))
-            Assert.Equal(CByte(MessageKind.ValidateLicense), reader.cac())
-            Assert.Equal(CByte(0), reader.cac())
+            reader = New PacketReader(ReadMessage(stream))
+            Assert.Equal(CByte(MessageKind.ValidateLicense), reader.ReadByte())
+            Assert.Equal(CByte(0), reader.ReadByte())
             session.Close()
         End Using
     End Sub
@@ -95,8 +95,8 @@ Public Class GuiSessionTests
                 state.SetStatus(True, Nothing)
                 SessionRegistry.BroadcastEvent(setId, New ObjectReference(IpAddress.Parse("127.0.0.1")), state)
 
-                Dim reader As New hp(ReadMessage(client.GetStream()))
-                Assert.Equal(CByte(MessageKind.DnsEvent), reader.cac())
+                Dim reader As New PacketReader(ReadMessage(client.GetStream()))
+                Assert.Equal(CByte(MessageKind.DnsEvent), reader.ReadByte())
                 Assert.Equal(setId, reader.ReadGuid())
                 Assert.Equal("127.0.0.1", ObjectReference.Read(reader).ToFullName())
                 Dim record As JhsObject = DirectCast(JhsValue.Parse(reader.ReadString()), JhsObject)

@@ -82,7 +82,7 @@ Friend NotInheritable Class CommandRunner
         If _definition.Host.HasHandle Then
             target = _definition.Host.GetHandle.ToString
         Else
-            target = _definition.Host.GetLocation.mc & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
+            target = _definition.Host.GetLocation.ToFullName & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
         End If
 
         Logger.RemoveProblem(_service.Definition.ID, _definition.Host, _state._endpoint)
@@ -90,9 +90,9 @@ Friend NotInheritable Class CommandRunner
         If success Then
             ' _addresses must hold at least one entry, because its first address picks the text
             ' for the IP version.
-            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target, _service.Definition.Name)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.ToFullName & StringResolver.ResolveString(1776928600) & target, _service.Definition.Name)
         Else
-            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.mc & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.Definition.Name)
+            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.ToFullName & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.Definition.Name)
         End If
 
         ' This check must come before SetStatus below, which overwrites _status. So it sees the

@@ -59,11 +59,11 @@ Friend NotInheritable Class DnsName
         Return String.Join(".", _labels) & If(full, ".", "")
     End Function
 
-    Public Function mc() As String
+    Public Function ToFullName() As String
         Return ToString(True)
     End Function
 
-    Public Function [me]() As Integer
+    Public Function LabelCount() As Integer
         Return _labels.Length
     End Function
 
@@ -71,8 +71,8 @@ Friend NotInheritable Class DnsName
         Return _labels(i)
     End Function
 
-    ''' <summary>The name made of count labels from label index start, e.g. ni(0, 1) of a.b.c is a.</summary>
-    Public Function ni(ByVal start As Integer, ByVal count As Integer) As DnsName
+    ''' <summary>The name made of count labels from label index start, e.g. SubName(0, 1) of a.b.c is a.</summary>
+    Public Function SubName(ByVal start As Integer, ByVal count As Integer) As DnsName
         Dim labels(count - 1) As String
         Array.Copy(_labels, start, labels, 0, count)
         Return New DnsName(labels)
@@ -97,8 +97,8 @@ Friend NotInheritable Class DnsName
         Return writer.ToArray()
     End Function
 
-    ''' <summary>Writes the wire form, which hp.can reads back.</summary>
-    Public Sub nn(ByVal writer As PacketWriter)
+    ''' <summary>Writes the wire form, which PacketReader.ReadDnsName reads back.</summary>
+    Public Sub WriteTo(ByVal writer As PacketWriter)
         writer.WriteBytes(ToWire())
     End Sub
 

@@ -113,8 +113,8 @@ Friend NotInheritable Class DnsUpdateHandler
     ''' of the SOA found. Falls back to the parent of the name.
     ''' </summary>
     Friend Shared Async Function FindZoneAsync(ByVal server As IpAddress, ByVal name As DnsName) As Task(Of DnsName)
-        For index As Integer = 0 To name.[me]() - 2
-            Dim candidate = If(index = 0, name, name.ni(index, name.[me]() - index))
+        For index As Integer = 0 To name.LabelCount() - 2
+            Dim candidate = If(index = 0, name, name.SubName(index, name.LabelCount() - index))
             Dim response = Await DnsClient.QueryAsync(server, candidate, AppConfig.DnsRecordType.SOA, False)
             If Not String.IsNullOrEmpty(response.ErrorMessage) Then Exit For
             Dim zone = ReadSoaOwner(response.Value, name)
@@ -122,7 +122,7 @@ Friend NotInheritable Class DnsUpdateHandler
                 Return If(zone = name, name, zone)
             End If
         Next
-        Return name.ni(1, name.[me]() - 1)
+        Return name.SubName(1, name.LabelCount() - 1)
     End Function
 
     Private Shared Function ReadSoaOwner(ByVal reader As DnsMessageReader, ByVal name As DnsName) As DnsName
@@ -136,7 +136,7 @@ Friend NotInheritable Class DnsUpdateHandler
                 reader.ReadInt32()
                 reader.Skip(reader.ReadUInt16())
                 Dim zone As DnsName = Nothing
-                If type = AppConfig.DnsRecordType.SOA AndAlso DnsName.TryParse(owner, zone, True) AndAlso zone.[me]() > 0 AndAlso name.IsSubNameOf(zone) Then
+                If type = AppConfig.DnsRecordType.SOA AndAlso DnsName.TryParse(owner, zone, True) AndAlso zone.LabelCount() > 0 AndAlso name.IsSubNameOf(zone) Then
                     Return zone
                 End If
             Next

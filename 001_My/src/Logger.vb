@@ -46,7 +46,7 @@ Friend NotInheritable Class Logger
     End Function
 
     Public Shared Function MakeKey(ByVal setId As Guid, ByVal host As ObjectReference, ByVal name As DnsName) As String
-        Return setId.ToString("N") & "|" & host.ToFullName().ToLowerInvariant() & "|" & name.mc().ToLowerInvariant()
+        Return setId.ToString("N") & "|" & host.ToFullName().ToLowerInvariant() & "|" & name.ToFullName().ToLowerInvariant()
     End Function
 
     ''' <summary>Removes the problem kept under this key: it is over.</summary>

@@ -70,7 +70,7 @@ Friend NotInheritable Class ObjectReference
         If _handle IsNot Nothing Then
             Return _handle.ToString
         Else
-            Return _location.mc()
+            Return _location.ToFullName()
         End If
     End Function
 
@@ -124,16 +124,16 @@ Friend NotInheritable Class ObjectReference
             writer.WriteAddress(_handle)
         Else
             writer.WriteByte(2)
-            GetLocation.nn(writer)
+            GetLocation.WriteTo(writer)
         End If
     End Sub
-    Public Shared Function Read(ByVal reader As hp) As ObjectReference
-        Dim kind As Byte = reader.cac
+    Public Shared Function Read(ByVal reader As PacketReader) As ObjectReference
+        Dim kind As Byte = reader.ReadByte
         ' Any tag other than 1 is read as a name.
         If kind = 1 Then
-            Return New ObjectReference(reader.cal)
+            Return New ObjectReference(reader.ReadAddress)
         Else
-            Return New ObjectReference(reader.can)
+            Return New ObjectReference(reader.ReadDnsName)
         End If
     End Function
 End Class

@@ -2,7 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Builds a byte packet. Numbers are big-endian except var-ints, which are written 7 bits a byte,
-''' low bits first, with the high bit set while more bytes follow. hp reads the same forms back.
+''' low bits first, with the high bit set while more bytes follow. PacketReader reads the same forms back.
 ''' </summary>
 Friend NotInheritable Class PacketWriter
     Private ReadOnly _stream As New MemoryStream()
@@ -69,7 +69,7 @@ End Class
 ''' <summary>
 ''' Reads what PacketWriter writes. Reading past the end throws EndOfStreamException.
 ''' </summary>
-Friend NotInheritable Class hp
+Friend NotInheritable Class PacketReader
     Private ReadOnly _data As Byte()
     Private _position As Integer
 
@@ -81,19 +81,19 @@ Friend NotInheritable Class hp
         Return _data.Length - _position
     End Function
 
-    Public Function cac() As Byte
+    Public Function ReadByte() As Byte
         Return ReadBytes(1)(0)
     End Function
 
-    Public Function cal() As IpAddress
-        Return IpAddress.FromBytes(ReadBytes(cac()))
+    Public Function ReadAddress() As IpAddress
+        Return IpAddress.FromBytes(ReadBytes(ReadByte()))
     End Function
 
     ''' <summary>Reads a name in wire form: labels with a length byte each, ending with 0.</summary>
-    Public Function can() As DnsName
+    Public Function ReadDnsName() As DnsName
         Dim labels As New List(Of String)
         Do
-            Dim length As Byte = cac()
+            Dim length As Byte = ReadByte()
             If length = 0 Then Exit Do
             labels.Add(System.Text.Encoding.ASCII.GetString(ReadBytes(length)))
         Loop
@@ -104,7 +104,7 @@ Friend NotInheritable Class hp
         Dim value As Integer = 0
         Dim shift As Integer = 0
         Do
-            Dim b As Byte = cac()
+            Dim b As Byte = ReadByte()
             value = value Or ((CInt(b) And 127) << shift)
             shift += 7
             If (b And 128) = 0 Then Return value

@@ -153,7 +153,7 @@ Friend NotInheritable Class GuiSession
             Do
                 Dim count As Integer = Await ReadVarIntAsync(_stream)
                 Dim data As Byte() = Await ReadBytesAsync(_stream, count)
-                Await HandleAsync(New hp(data))
+                Await HandleAsync(New PacketReader(data))
             Loop
         Catch ex As Exception
         End Try
@@ -164,14 +164,14 @@ Friend NotInheritable Class GuiSession
     ''' History requests carry the set's ID, the server address, the event kind byte and the two
     ''' dates; a query adds the rows to skip and the most rows to return (0 = all).
     ''' </summary>
-    Friend Async Function HandleAsync(reader As hp) As Task
-        Dim kind As MessageKind = CType(reader.cac(), MessageKind)
+    Friend Async Function HandleAsync(reader As PacketReader) As Task
+        Dim kind As MessageKind = CType(reader.ReadByte(), MessageKind)
         Dim answer As New PacketWriter()
         Select Case kind
             Case MessageKind.HistoryCount, MessageKind.HistoryQuery
                 Dim setId As Guid = reader.ReadGuid()
-                Dim address As IpAddress = reader.cal()
-                Dim eventKind As SqlCeCacheWriter.EventKind = CType(reader.cac(), SqlCeCacheWriter.EventKind)
+                Dim address As IpAddress = reader.ReadAddress()
+                Dim eventKind As SqlCeCacheWriter.EventKind = CType(reader.ReadByte(), SqlCeCacheWriter.EventKind)
                 Dim after As Date = reader.ReadDate()
                 Dim before As Date = reader.ReadDate()
                 Try

@@ -2,12 +2,12 @@ Imports System.Threading
 
 Partial Public NotInheritable Class TcpProbeClient
 
-    Private ReadOnly vk As DnsUpdaterMsConfig
-    Private ReadOnly vl As IpAddress
+    Private ReadOnly _config As DnsUpdaterMsConfig
+    Private ReadOnly _address As IpAddress
 
     Friend Sub New(ByVal address As IpAddress, ByVal config As DnsUpdaterMsConfig)
-        vl = address
-        vk = config
+        _address = address
+        _config = config
     End Sub
 
     Public Function IsReady() As Boolean Implements IRequestHandler.IsReady
@@ -15,7 +15,7 @@ Partial Public NotInheritable Class TcpProbeClient
     End Function
 
     Public Async Function ExecuteAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
-        If vk.Remote Then
+        If _config.Remote Then
             Return Await TcpExchange(context)
         End If
         Return Await BatchQuery(context)
@@ -25,7 +25,7 @@ Partial Public NotInheritable Class TcpProbeClient
     ''' Runs one command line on this machine: the first word is the program, the rest its
     ''' arguments. A non-zero exit code fails with the command's output.
     ''' </summary>
-    Private Async Function vo(ByVal commandLine As String) As Task(Of OperationResult)
+    Private Async Function RunCommandAsync(ByVal commandLine As String) As Task(Of OperationResult)
         Dim text = commandLine.Trim()
         Dim split = text.IndexOf(" "c)
         Dim session = New ProbeSession(If(split < 0, text, text.Substring(0, split)), If(split < 0, String.Empty, text.Substring(split + 1)), TimeSpan.FromSeconds(30))

@@ -14,8 +14,8 @@ Partial Public NotInheritable Class TcpProbeClient
         Dim socket As Socket = Nothing
 
         Try
-            socket = New Socket(vl.GetAddressFamily(), SocketType.Stream, ProtocolType.Tcp)
-            Await VarIntReader.ConnectAsync(socket, New IPEndPoint(vl.ToIPAddress(), vk.[to]))
+            socket = New Socket(_address.GetAddressFamily(), SocketType.Stream, ProtocolType.Tcp)
+            Await VarIntReader.ConnectAsync(socket, New IPEndPoint(_address.ToIPAddress(), _config.[to]))
         Catch ex As Exception
             result.Message = StringResolver.ResolveString(1776927540) + ex.Message
             GoTo CloseSocket
@@ -23,7 +23,7 @@ Partial Public NotInheritable Class TcpProbeClient
 
         Dim buffer As Byte()
         Try
-            buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 8), 10)
+            buffer = Await AsyncHelpers.StartAsync(VarIntReader.ReceiveExactAsync(socket, 8), 10)
         Catch ex As TimeoutException
             result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
@@ -46,7 +46,7 @@ Partial Public NotInheritable Class TcpProbeClient
         Dim challenge As Byte()
         Try
             ' Read 16 bytes from the server. They go into the hash and are never sent back.
-            challenge = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 16), 10)
+            challenge = Await AsyncHelpers.StartAsync(VarIntReader.ReceiveExactAsync(socket, 16), 10)
         Catch ex As TimeoutException
             result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
@@ -61,11 +61,11 @@ Partial Public NotInheritable Class TcpProbeClient
         ' it.
         writer.WriteByte(CByte(text.Length))
         writer.WriteBytes(Encoding.ASCII.GetBytes(text))
-        ' When the counts from me() match, the host part is written as length 0.
-        If update._endpoint.[me]() = update._source.[me]() Then
+        ' When the counts from LabelCount() match, the host part is written as length 0.
+        If update._endpoint.LabelCount() = update._source.LabelCount() Then
             writer.WriteByte(0)
         Else
-            text = update._endpoint.ni(0, update._endpoint.[me]() - update._source.[me]()).ToString()
+            text = update._endpoint.SubName(0, update._endpoint.LabelCount() - update._source.LabelCount()).ToString()
             writer.WriteByte(CByte(text.Length))
             writer.WriteBytes(Encoding.ASCII.GetBytes(text))
         End If
@@ -86,7 +86,7 @@ Partial Public NotInheritable Class TcpProbeClient
         ' to this connection's challenge.
         writer = New PacketWriter()
         writer.WriteBytes(body)
-        writer.WriteBytes(Utf8Codec.EncodeUtf8(vk.tp))
+        writer.WriteBytes(Utf8Codec.EncodeUtf8(_config.tp))
         writer.WriteBytes(challenge)
         Dim sha = SHA1.Create()
         Dim hash = sha.ComputeHash(writer.ToArray())
@@ -108,7 +108,7 @@ Partial Public NotInheritable Class TcpProbeClient
         End Try
 
         Try
-            buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, 2), 10)
+            buffer = Await AsyncHelpers.StartAsync(VarIntReader.ReceiveExactAsync(socket, 2), 10)
         Catch ex As TimeoutException
             result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
@@ -121,7 +121,7 @@ Partial Public NotInheritable Class TcpProbeClient
         length = (CInt(buffer(0)) << 8) + buffer(1)
 
         Try
-            buffer = Await AsyncHelpers.StartAsync(VarIntReader.dci(socket, length - 2), 10)
+            buffer = Await AsyncHelpers.StartAsync(VarIntReader.ReceiveExactAsync(socket, length - 2), 10)
         Catch ex As TimeoutException
             result.Message = StringResolver.ResolveString(1776927513)
             GoTo CloseSocket
@@ -159,14 +159,14 @@ CloseSocket:
         ' Only the first address's bnj() chooses the record type for all commands.
         Dim recordType = If(update._targets(0).GetIpVersion() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
         ' This is reference identity, unlike the count comparison in TcpExchange.
-        Dim host = If(update._source Is update._endpoint, StringResolver.ResolveString(1776927239), update._endpoint.ni(0, update._endpoint.[me]() - update._source.[me]()).ToString())
+        Dim host = If(update._source Is update._endpoint, StringResolver.ResolveString(1776927239), update._endpoint.SubName(0, update._endpoint.LabelCount() - update._source.LabelCount()).ToString())
 
-        Dim response = Await vo(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
+        Dim response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
         If Not response.qb() Then
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927338) + response.pz}
         End If
 
-        response = Await vo(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
+        response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
         If Not response.qb() Then
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927648) + recordType + StringResolver.ResolveString(1776927631) + response.pz}
         End If
@@ -174,7 +174,7 @@ CloseSocket:
         ' One command per address. The first failure returns without undoing commands already
         ' sent.
         For Each address In update._targets
-            response = Await vo(StringResolver.ResolveString(1776927742) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update._index) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
+            response = Await RunCommandAsync(StringResolver.ResolveString(1776927742) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update._index) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
             If Not response.qb() Then
                 Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927724) + recordType + StringResolver.ResolveString(1776927687) + address.ToString() + StringResolver.ResolveString(1776933993) + response.pz}
             End If

@@ -50,7 +50,7 @@ Partial Module VarIntReader
 	End Function
 
 	' receives exactly count bytes
-	Friend Async Function dci(socket As Socket, count As Integer) As Task(Of Byte())
+	Friend Async Function ReceiveExactAsync(socket As Socket, count As Integer) As Task(Of Byte())
 		Dim b As Byte() = New Byte(count - 1) {}
 		Dim d As Integer = 0
 		Do While d < count
