@@ -44,7 +44,7 @@ Public Class ConfigTests
         httpSet.DnsServers.Add(Dns("127.0.0.1", SfoConfig.DnsUpdateMethod.DNS, New DnsUpdaterDnsConfig With {.UseTSIG = True, .TSIGAlgo = TSigSigner.Algo.SHA256, .TSIGKeyName = DnsName.Parse("key.test", True), .TSIGKeyValue = {1, 2, 3}}))
         httpSet.DnsServers.Add(Dns("ns.example.test", SfoConfig.DnsUpdateMethod.Http, New BaseHttpConfig With {.URL = "http://127.0.0.1/u", .Authenticate = True, .AuthID = "id", .AuthPW = "pw"}))
         httpSet.DnsServers.Add(Dns("127.0.0.1", SfoConfig.DnsUpdateMethod.CmdLine, cmd))
-        httpSet.DnsServers.Add(Dns("127.0.0.1", SfoConfig.DnsUpdateMethod.MS, New DnsUpdaterMsConfig With {.Remote = True, .[to] = 5353, .tp = "k"}))
+        httpSet.DnsServers.Add(Dns("127.0.0.1", SfoConfig.DnsUpdateMethod.MS, New DnsUpdaterMsConfig With {.Remote = True, .Port = 5353, .Key = "k"}))
         httpSet.Notifiers.Add(Notifier(SfoConfig.NotifyMethod.Email, New NotifierEmailConfig With {.ToEmail = "a@test", .ServHost = ObjectReference.Parse("127.0.0.1"), .ServAuthID = "u", .ServAuthPW = "p"}))
         httpSet.Notifiers.Add(Notifier(SfoConfig.NotifyMethod.WinEvent, New EmptyConfig))
         httpSet.Notifiers.Add(Notifier(SfoConfig.NotifyMethod.Http, New BaseHttpConfig With {.URL = "http://127.0.0.1/n"}))

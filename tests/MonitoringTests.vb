@@ -52,7 +52,7 @@ Public Class MonitoringTests
     End Function
 
     Private Shared Function Command(script As String, exitComp As Integer, exitTo As Integer, outComp As Integer, outTo As String, Optional wait As Integer = 5) As CheckBase
-        Return New ProbeRequestSender With {.qc = New PluginCmdLineConfig With {.ExecFile = "/bin/sh", .ExecArgs = "-c """ & script & """",
+        Return New ProbeRequestSender With {.Config = New PluginCmdLineConfig With {.ExecFile = "/bin/sh", .ExecArgs = "-c """ & script & """",
             .WaitForExit = True, .WaitTime = wait, .ExitCodeComp = exitComp, .ExitCodeCompTo = exitTo, .StdOutComp = outComp, .StdOutCompTo = outTo}}
     End Function
 
@@ -115,7 +115,7 @@ Public Class MonitoringTests
         Assert.False(Outcome(Command("echo hello", 0, 0, 4, "^hel+o")).Successful)
         Assert.False(Outcome(Command("sleep 5", 0, 0, 0, "", 1)).Successful)
         Dim missing = CType(Command("", 0, 0, 0, ""), ProbeRequestSender)
-        missing.qc.ExecFile = "/nonexistent/probe"
+        missing.Config.ExecFile = "/nonexistent/probe"
         Assert.False(Outcome(missing).Successful)
     End Sub
 

@@ -223,11 +223,11 @@ Friend NotInheritable Class CmdLineUpdateHandler
 
     Public Sub New(ByVal address As IpAddress, ByVal config As PluginCmdLineConfig)
         _address = address
-        qc = config
+        Me.Config = config
     End Sub
 
     Public Overrides Function ExecuteAsync(ByVal address As IpAddress, ByVal token As CancellationToken) As Task(Of CheckOutcome)
-        Return PerformTest(qc.ExecArgs, False)
+        Return PerformTest(Config.ExecArgs, False)
     End Function
 
     Public Function IsReady() As Boolean Implements IRequestHandler.IsReady
@@ -235,6 +235,6 @@ Friend NotInheritable Class CmdLineUpdateHandler
     End Function
 
     Public Function UpdateAsync(ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal cancellationToken As CancellationToken) As Task(Of CheckOutcome) Implements IRequestHandler.ExecuteAsync
-        Return PerformTest(HttpUpdateHandler.ExpandTemplate(qc.ExecArgs, context, target, _address, False), False)
+        Return PerformTest(HttpUpdateHandler.ExpandTemplate(Config.ExecArgs, context, target, _address, False), False)
     End Function
 End Class

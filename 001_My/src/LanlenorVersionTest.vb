@@ -9,13 +9,13 @@ Partial Friend Class ProbeEvaluator
     ''' </summary>
     ''' <returns>the result of the test</returns>
     Protected Async Function PerformTest(ByVal target As String, Optional ByVal expectDone As Boolean = True) As Task(Of CheckOutcome)
-        ' Wait up to qc.WaitTime seconds when a result is needed (numeric checks on, or expectDone);
+        ' Wait up to Config.WaitTime seconds when a result is needed (numeric checks on, or expectDone);
         ' otherwise the timeout is zero.
-        Dim session = New ProbeSession(qc.ExecFile, target, If(qc.WaitForExit Or expectDone, TimeSpan.FromSeconds(qc.WaitTime), TimeSpan.Zero))
+        Dim session = New ProbeSession(Config.ExecFile, target, If(Config.WaitForExit Or expectDone, TimeSpan.FromSeconds(Config.WaitTime), TimeSpan.Zero))
 
         Try
             ' ask the test to check a value
-            If qc.WaitForExit OrElse expectDone Then
+            If Config.WaitForExit OrElse expectDone Then
                 Await session.RunAsync()
             Else
                 ' Started but not awaited, so this method returns before the probe finishes and
@@ -25,18 +25,18 @@ Partial Friend Class ProbeEvaluator
         Catch ex As ProbeSession.ProbeSessionException
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931780) + ex.InnerException.Message}
         Catch ex As TimeoutException
-            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931629) + CStr(qc.WaitTime) + StringResolver.ResolveString(1776931696)}
+            Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776931629) + CStr(Config.WaitTime) + StringResolver.ResolveString(1776931696)}
         End Try
 
         ' With nothing to compare and no completion wanted, starting the probe counts as success.
-        If Not qc.WaitForExit AndAlso Not expectDone Then
+        If Not Config.WaitForExit AndAlso Not expectDone Then
             Return New CheckOutcome With {.Successful = True}
         End If
 
         Dim result = New CheckOutcome()
         result.Successful = True
 
-        If qc.WaitForExit Then
+        If Config.WaitForExit Then
 
             ' first lets get the target string
             Dim text = session.GetOutput()
@@ -68,43 +68,43 @@ Partial Friend Class ProbeEvaluator
 
             result.Info = StringResolver.ResolveString(1776931655) + CStr(session.GetExitCode()) + If(builder.Length > 0, StringResolver.ResolveString(1776934070) + builder.ToString(), String.Empty)
 
-            ' qc.ExitCodeComp picks the numeric rule against qc.ExitCodeCompTo: 0 always passes, 1 equal, 2 not equal,
+            ' Config.ExitCodeComp picks the numeric rule against Config.ExitCodeCompTo: 0 always passes, 1 equal, 2 not equal,
             ' 3 greater, 4 less. Any other value keeps the True set above.
-            Select Case qc.ExitCodeComp
+            Select Case Config.ExitCodeComp
                 Case 0
                     result.Successful = True
 
                 Case 1
-                    result.Successful = (session.GetExitCode() = qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() = Config.ExitCodeCompTo)
 
                 Case 2
-                    result.Successful = Not (session.GetExitCode() = qc.ExitCodeCompTo)
+                    result.Successful = Not (session.GetExitCode() = Config.ExitCodeCompTo)
 
                 Case 3
-                    result.Successful = (session.GetExitCode() > qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() > Config.ExitCodeCompTo)
 
                 Case 4
-                    result.Successful = (session.GetExitCode() < qc.ExitCodeCompTo)
+                    result.Successful = (session.GetExitCode() < Config.ExitCodeCompTo)
             End Select
 
             If Not result.Successful Then
                 result.Message = StringResolver.ResolveString(1776934076)
-            ElseIf qc.StdOutComp > 0 Then
+            ElseIf Config.StdOutComp > 0 Then
 
-                Select Case qc.StdOutComp
+                Select Case Config.StdOutComp
                     Case 1
-                        result.Successful = text.Contains(qc.StdOutCompTo)
+                        result.Successful = text.Contains(Config.StdOutCompTo)
                     Case 2
-                        result.Successful = Not text.Contains(qc.StdOutCompTo)
+                        result.Successful = Not text.Contains(Config.StdOutCompTo)
 
                     Case 3
-                        ' The regex is built from qc.StdOutCompTo on every call. An invalid pattern throws
+                        ' The regex is built from Config.StdOutCompTo on every call. An invalid pattern throws
                         ' here, and this method does not catch it.
-                        Dim regex = New Regex(qc.StdOutCompTo)
+                        Dim regex = New Regex(Config.StdOutCompTo)
                         result.Successful = regex.IsMatch(text)
 
                     Case 4
-                        Dim regex = New Regex(qc.StdOutCompTo)
+                        Dim regex = New Regex(Config.StdOutCompTo)
                         result.Successful = Not regex.IsMatch(text)
                 End Select
 
@@ -135,7 +135,7 @@ Friend NotInheritable Class ProbeRequestSender
 
         ' value.ToString() fills the placeholder in the template. The test is then run with
         ' expectDone False.
-        Dim target = qc.ExecArgs.Replace(StringResolver.ResolveString(1776937646), value.ToString())
+        Dim target = Config.ExecArgs.Replace(StringResolver.ResolveString(1776937646), value.ToString())
         Return Await PerformTest(target, False)
 
     End Function

@@ -70,7 +70,7 @@ Partial Friend NotInheritable Class MonitorService
             Case SfoConfig.PollingMethod.DNS
                 Return New DnsCheck(CType(Me.Definition.PollingConfig, PollerDnsConfig))
             Case SfoConfig.PollingMethod.CmdLine
-                Return New ProbeRequestSender With {.qc = CType(Me.Definition.PollingConfig, PluginCmdLineConfig)}
+                Return New ProbeRequestSender With {.Config = CType(Me.Definition.PollingConfig, PluginCmdLineConfig)}
         End Select
         Throw New InvalidOperationException("Unknown polling method " & CStr(CInt(Me.Definition.PollingMethod)))
     End Function

@@ -6,12 +6,12 @@ Imports System.Data.SqlServerCe
 ''' </summary>
 Friend NotInheritable Class SqlCeCacheWriter
     Private Shared dbc As SqlCeConnection
-    Private Shared cth As PendingStateContainer.PendingStateHelper
+    Private Shared purgeTimer As PendingStateContainer.PendingStateHelper
 
     Shared Sub New()
         ' One day, so the helper is given a daily interval with PurgeOldRecords as its callback.
         Dim DailyKeepTime As New TimeSpan(1, 0, 0, 0)
-        cth = New PendingStateContainer.PendingStateHelper(DailyKeepTime, AddressOf PurgeOldRecords)
+        purgeTimer = New PendingStateContainer.PendingStateHelper(DailyKeepTime, AddressOf PurgeOldRecords)
     End Sub
 
 #Region "Invocation"
@@ -62,11 +62,11 @@ Friend NotInheritable Class SqlCeCacheWriter
             alCmd.ExecuteNonQuery()
         End If
 
-        cth.Start()
+        purgeTimer.Start()
     End Sub
 
     Public Shared Sub Shutdown()
-        cth.Stop()
+        purgeTimer.Stop()
         dbc.Close()
     End Sub
 

@@ -15,7 +15,7 @@ Partial Public NotInheritable Class TcpProbeClient
 
         Try
             socket = New Socket(_address.GetAddressFamily(), SocketType.Stream, ProtocolType.Tcp)
-            Await VarIntReader.ConnectAsync(socket, New IPEndPoint(_address.ToIPAddress(), _config.[to]))
+            Await VarIntReader.ConnectAsync(socket, New IPEndPoint(_address.ToIPAddress(), _config.Port))
         Catch ex As Exception
             result.Message = StringResolver.ResolveString(1776927540) + ex.Message
             GoTo CloseSocket
@@ -86,7 +86,7 @@ Partial Public NotInheritable Class TcpProbeClient
         ' to this connection's challenge.
         writer = New PacketWriter()
         writer.WriteBytes(body)
-        writer.WriteBytes(Utf8Codec.EncodeUtf8(_config.tp))
+        writer.WriteBytes(Utf8Codec.EncodeUtf8(_config.Key))
         writer.WriteBytes(challenge)
         Dim sha = SHA1.Create()
         Dim hash = sha.ComputeHash(writer.ToArray())

@@ -76,22 +76,22 @@ Friend Class DnsUpdaterMsConfig
     Implements IConfig
 
     Friend Remote As Boolean
-    Friend [to] As Integer
-    Friend tp As String = ""
+    Friend Port As Integer
+    Friend Key As String = ""
 
     Friend Function Serialize() As JhsValue Implements IConfig.Serialize
         Dim jo As New JhsObject
         jo.Add("Remote", Remote)
-        jo.Add("Port", [to])
-        jo.Add("Key", SfoConfig.ScramblePassword(tp))
+        jo.Add("Port", Port)
+        jo.Add("Key", SfoConfig.ScramblePassword(Key))
         Return jo
     End Function
 
     Friend Shared Function DeSerialize(o As JhsObject) As DnsUpdaterMsConfig
         Dim c As New DnsUpdaterMsConfig
         c.Remote = o.GetBool("Remote", False)
-        c.[to] = o.GetInt("Port", 0)
-        c.tp = SfoConfig.DeScramblePassword(o.GetString("Key", ""))
+        c.Port = o.GetInt("Port", 0)
+        c.Key = SfoConfig.DeScramblePassword(o.GetString("Key", ""))
         Return c
     End Function
 End Class
