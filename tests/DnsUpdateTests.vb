@@ -80,7 +80,7 @@ Public Class DnsUpdateTests
             position += 10
             Assert.Equal("hmac-sha256", ReadName(data, position))
             ' a result reported as failed leaves the name rejected
-            Dim state As New ConnectionState With {._endpoint = DnsName.Parse("www.example.test", True), ._status = UpdateStatus.Accepted}
+            Dim state As New ConnectionState With {._hostName = DnsName.Parse("www.example.test", True), ._status = UpdateStatus.Accepted}
             Call New CommandRunner(monitor, monitor.Definition.DnsServers(0), IpAddress.Parse("127.0.0.1"), state, {IpAddress.Parse("127.0.0.1")}, CancellationToken.None).ReportResult(False)
             Assert.Equal(UpdateStatus.Rejected, state._status)
         End Using

@@ -91,7 +91,7 @@ Public Class GuiSessionTests
                 Loop
                 Dim setId As Guid = Guid.NewGuid()
                 Dim state As New ConnectionState()
-                state._endpoint = DnsName.Parse("www.example.test", True)
+                state._hostName = DnsName.Parse("www.example.test", True)
                 state.SetStatus(True, Nothing)
                 SessionRegistry.BroadcastEvent(setId, New ObjectReference(IpAddress.Parse("127.0.0.1")), state)
 

@@ -51,9 +51,9 @@ Friend NotInheritable Class CommandRunner
     ''' </summary>
     Friend Async Function RunAsync() As Task
         Dim context = New IRequestHandler.RequestContext
-        context._endpoint = _state._endpoint
-        context._targets = _addresses
-        context._index = _service.Definition.DnsRecTTL
+        context._hostName = _state._hostName
+        context._addresses = _addresses
+        context._ttl = _service.Definition.DnsRecTTL
         Dim update = TryCast(_handler, DnsUpdateHandler)
         If update IsNot Nothing Then update.UseEdns0 = _definition.UseEDNS0
         If Not _handler.IsReady() Then
@@ -63,7 +63,7 @@ Friend NotInheritable Class CommandRunner
         Dim outcome As CheckOutcome
         Try
             If _definition.Method = SfoConfig.DnsUpdateMethod.DNS OrElse _definition.Method = SfoConfig.DnsUpdateMethod.MS Then
-                context._source = Await DnsUpdateHandler.FindZoneAsync(_address, _state._endpoint)
+                context._zone = Await DnsUpdateHandler.FindZoneAsync(_address, _state._hostName)
             End If
             outcome = Await _handler.ExecuteAsync(context, String.Join(" ", _addresses.Select(Function(address) address.ToString())), _cancellationToken)
         Catch ex As Exception
@@ -85,14 +85,14 @@ Friend NotInheritable Class CommandRunner
             target = _definition.Host.GetLocation.ToFullName & StringResolver.ResolveString(1776933543) & _address.ToString & StringResolver.ResolveString(1776933550)
         End If
 
-        Logger.RemoveProblem(_service.Definition.ID, _definition.Host, _state._endpoint)
+        Logger.RemoveProblem(_service.Definition.ID, _definition.Host, _state._hostName)
 
         If success Then
             ' _addresses must hold at least one entry, because its first address picks the text
             ' for the IP version.
-            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.ToFullName & StringResolver.ResolveString(1776928600) & target, _service.Definition.Name)
+            TraceLog.Write(TraceLog.LogLevel.Information, StringResolver.ResolveString(1776928631) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._hostName.ToFullName & StringResolver.ResolveString(1776928600) & target, _service.Definition.Name)
         Else
-            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._endpoint.ToFullName & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.Definition.Name)
+            TraceLog.Write(TraceLog.LogLevel.Warning, StringResolver.ResolveString(1776926909) & (If(_addresses(0).GetIpVersion = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))) & StringResolver.ResolveString(1776932896) & _state._hostName.ToFullName & StringResolver.ResolveString(1776928600) & target & StringResolver.ResolveString(1776926865), _service.Definition.Name)
         End If
 
         ' This check must come before SetStatus below, which overwrites _status. So it sees the
@@ -104,7 +104,7 @@ Friend NotInheritable Class CommandRunner
             statusEvent.Severity = EventSeverity.Recovery
             statusEvent.Message = If(success, StringResolver.ResolveString(1776926922), StringResolver.ResolveString(1776926967))
             statusEvent.DnsServerHost = _definition.Host
-            statusEvent.HostName = _state._endpoint
+            statusEvent.HostName = _state._hostName
 
             _service.NotifyEvent(statusEvent)
         End If

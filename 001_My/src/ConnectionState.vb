@@ -1,5 +1,5 @@
 Public NotInheritable Class ConnectionState
-    Friend _endpoint As DnsName
+    Friend _hostName As DnsName
     Friend _status As UpdateStatus = UpdateStatus.Pending
     Friend _failureReason As String
     Friend _isPending As Boolean = True
@@ -25,7 +25,7 @@ Public NotInheritable Class ConnectionState
 
     Friend Function ToRecord() As JhsObject
         Dim record As New JhsObject
-        record.Add(StringResolver.ResolveString(1776940249), _endpoint.ToString(False))
+        record.Add(StringResolver.ResolveString(1776940249), _hostName.ToString(False))
         record.Add(StringResolver.ResolveString(1776940238), UpdateStatusText.Format(_status))
         ' The reason is written only for Rejected, matching the condition FromRecord uses to read
         ' it.
@@ -35,7 +35,7 @@ Public NotInheritable Class ConnectionState
         Return record
     End Function
     ''' <summary>
-    ''' Only the status and the reason are restored. _endpoint, _isPending and _lastUpdated keep
+    ''' Only the status and the reason are restored. _hostName, _isPending and _lastUpdated keep
     ''' their current values.
     ''' </summary>
     Public Sub FromRecord(ByVal record As JhsObject)

@@ -69,20 +69,20 @@ Friend NotInheritable Class DnsUpdateHandler
     End Function
 
     Friend Function BuildUpdate(ByVal context As IRequestHandler.RequestContext, ByVal id As Integer) As Byte()
-        Dim type = CByte(If(context._targets(0).GetIpVersion() = 6, AppConfig.DnsRecordType.AAAA, AppConfig.DnsRecordType.A))
-        Dim name = context._endpoint.ToWire()
-        Dim updates = context._targets.Length + 1
+        Dim type = CByte(If(context._addresses(0).GetIpVersion() = 6, AppConfig.DnsRecordType.AAAA, AppConfig.DnsRecordType.A))
+        Dim name = context._hostName.ToWire()
+        Dim updates = context._addresses.Length + 1
         Dim writer = New PacketWriter()
         writer.WriteBytes(New Byte() {CByte(id >> 8 And 255), CByte(id And 255), &H28, 0, 0, 1, 0, 0, CByte(updates >> 8), CByte(updates And 255), 0, CByte(If(UseEdns0, 1, 0))})
-        writer.WriteBytes(context._source.ToWire())
+        writer.WriteBytes(context._zone.ToWire())
         writer.WriteBytes(New Byte() {0, CByte(AppConfig.DnsRecordType.SOA), 0, 1})
         ' Class ANY with no data deletes the whole RRset.
         writer.WriteBytes(name)
         writer.WriteBytes(New Byte() {0, type, 0, 255, 0, 0, 0, 0, 0, 0})
-        For Each address In context._targets
+        For Each address In context._addresses
             Dim data = address.GetBytes()
             writer.WriteBytes(name)
-            writer.WriteBytes(New Byte() {0, type, 0, 1, CByte(context._index >> 24 And 255), CByte(context._index >> 16 And 255), CByte(context._index >> 8 And 255), CByte(context._index And 255), 0, CByte(data.Length)})
+            writer.WriteBytes(New Byte() {0, type, 0, 1, CByte(context._ttl >> 24 And 255), CByte(context._ttl >> 16 And 255), CByte(context._ttl >> 8 And 255), CByte(context._ttl And 255), 0, CByte(data.Length)})
             writer.WriteBytes(data)
         Next
         If UseEdns0 Then
@@ -168,7 +168,7 @@ Friend NotInheritable Class HttpUpdateHandler
     ''' host name and the DNS server.
     ''' </summary>
     Friend Shared Function ExpandTemplate(ByVal template As String, ByVal context As IRequestHandler.RequestContext, ByVal target As String, ByVal server As IpAddress, ByVal urlEncode As Boolean) As String
-        Dim evt = New LogEvent With {.ServerAddress = context._targets(0), .Detail = target, .DnsServerHost = New ObjectReference(server), .HostName = context._endpoint}
+        Dim evt = New LogEvent With {.ServerAddress = context._addresses(0), .Detail = target, .DnsServerHost = New ObjectReference(server), .HostName = context._hostName}
         Return MacroProcessor.ExpandMacros(template, evt, urlEncode)
     End Function
 

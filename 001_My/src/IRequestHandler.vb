@@ -6,9 +6,9 @@ Public Interface IRequestHandler
     Function ExecuteAsync(ByVal context As RequestContext, ByVal target As String, ByVal cancellationToken As System.Threading.CancellationToken) As System.Threading.Tasks.Task(Of CheckOutcome)
 
     NotInheritable Class RequestContext
-        Friend _endpoint As DnsName
-        Friend _targets() As IpAddress
-        Friend _index As Integer
-        Friend _source As DnsName
+        Friend _hostName As DnsName
+        Friend _addresses() As IpAddress
+        Friend _ttl As Integer
+        Friend _zone As DnsName
     End Class
 End Interface

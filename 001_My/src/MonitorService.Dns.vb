@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class MonitorService
         Dim state As ConnectionState = Nothing
         SyncLock _dnsStates
             If Not _dnsStates.TryGetValue(key, state) Then
-                state = New ConnectionState With {._endpoint = name}
+                state = New ConnectionState With {._hostName = name}
                 _dnsStates.Add(key, state)
             End If
         End SyncLock
@@ -138,12 +138,12 @@ Partial Friend NotInheritable Class MonitorService
         Dim reason = If(String.IsNullOrEmpty(detail), request, request & " (" & detail & ")")
         state.SetStatus(False, reason)
         Dim target = server.Host.ToDisplayName(False) & If(address Is Nothing OrElse server.Host.HasHandle, String.Empty, " (" & address.ToString() & ")")
-        Dim text = "Could not update the " & If(ipv6, "AAAA", "A") & " records of " & state._endpoint.ToString(False) & " on " & target & ": " & reason
+        Dim text = "Could not update the " & If(ipv6, "AAAA", "A") & " records of " & state._hostName.ToString(False) & " on " & target & ": " & reason
         TraceLog.Write(TraceLog.LogLevel.Warning, text, Definition.Name)
-        Logger.RemoveProblem(Definition.ID, server.Host, state._endpoint)
-        Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._endpoint), .Level = If(kind = UpdateFailure.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
+        Logger.RemoveProblem(Definition.ID, server.Host, state._hostName)
+        Logger.Add(New LogEntry With {.Key = Logger.MakeKey(Definition.ID, server.Host, state._hostName), .Level = If(kind = UpdateFailure.Refused, LogEntry.LogLevel.Warning, LogEntry.LogLevel.Error), .Message = text})
         If Not wasRejected Then
-            NotifyEvent(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._endpoint})
+            NotifyEvent(New LogEvent With {.Severity = EventSeverity.Failure, .Message = text, .ServerSetName = Definition.Name, .ServerSetId = Definition.ID, .Detail = reason, .DnsServerHost = server.Host, .HostName = state._hostName})
         End If
         SessionRegistry.BroadcastEvent(Definition.ID, server.Host, state)
         DnsUpdateFinished(False)

@@ -56,29 +56,29 @@ Partial Public NotInheritable Class TcpProbeClient
         End Try
 
         Dim writer = New PacketWriter()
-        Dim text = update._source.ToString()
+        Dim text = update._zone.ToString()
         ' Lengths and counts are single bytes. CByte throws above 255, and nothing here catches
         ' it.
         writer.WriteByte(CByte(text.Length))
         writer.WriteBytes(Encoding.ASCII.GetBytes(text))
         ' When the counts from LabelCount() match, the host part is written as length 0.
-        If update._endpoint.LabelCount() = update._source.LabelCount() Then
+        If update._hostName.LabelCount() = update._zone.LabelCount() Then
             writer.WriteByte(0)
         Else
-            text = update._endpoint.SubName(0, update._endpoint.LabelCount() - update._source.LabelCount()).ToString()
+            text = update._hostName.SubName(0, update._hostName.LabelCount() - update._zone.LabelCount()).ToString()
             writer.WriteByte(CByte(text.Length))
             writer.WriteBytes(Encoding.ASCII.GetBytes(text))
         End If
-        ' dge as 4 bytes, high byte first, e.g. 3600 gives 00 00 0E 10.
-        writer.WriteByte(CByte(update._index >> 24))
-        writer.WriteByte(CByte(update._index >> 16 And 255))
-        writer.WriteByte(CByte(update._index >> 8 And 255))
-        writer.WriteByte(CByte(update._index And 255))
-        ' The type byte comes only from the first address, so dgd must hold at least one.
-        writer.WriteByte(CByte(update._targets(0).GetIpVersion()))
-        writer.WriteByte(CByte(update._targets.Length))
-        For i As Integer = 0 To update._targets.Length - 1
-            writer.WriteBytes(update._targets(i).GetBytes())
+        ' _ttl as 4 bytes, high byte first, e.g. 3600 gives 00 00 0E 10.
+        writer.WriteByte(CByte(update._ttl >> 24))
+        writer.WriteByte(CByte(update._ttl >> 16 And 255))
+        writer.WriteByte(CByte(update._ttl >> 8 And 255))
+        writer.WriteByte(CByte(update._ttl And 255))
+        ' The type byte comes only from the first address, so _addresses must hold at least one.
+        writer.WriteByte(CByte(update._addresses(0).GetIpVersion()))
+        writer.WriteByte(CByte(update._addresses.Length))
+        For i As Integer = 0 To update._addresses.Length - 1
+            writer.WriteBytes(update._addresses(i).GetBytes())
         Next
         Dim body = writer.ToArray()
 
@@ -157,24 +157,24 @@ CloseSocket:
 
     Private Async Function BatchQuery(ByVal update As IRequestHandler.RequestContext) As Task(Of CheckOutcome)
         ' Only the first address's bnj() chooses the record type for all commands.
-        Dim recordType = If(update._targets(0).GetIpVersion() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
+        Dim recordType = If(update._addresses(0).GetIpVersion() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
         ' This is reference identity, unlike the count comparison in TcpExchange.
-        Dim host = If(update._source Is update._endpoint, StringResolver.ResolveString(1776927239), update._endpoint.SubName(0, update._endpoint.LabelCount() - update._source.LabelCount()).ToString())
+        Dim host = If(update._zone Is update._hostName, StringResolver.ResolveString(1776927239), update._hostName.SubName(0, update._hostName.LabelCount() - update._zone.LabelCount()).ToString())
 
-        Dim response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
+        Dim response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._zone.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776927354))
         If Not response.qb() Then
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927338) + response.pz}
         End If
 
-        response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
+        response = Await RunCommandAsync(StringResolver.ResolveString(1776927247) + update._zone.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776927674))
         If Not response.qb() Then
             Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927648) + recordType + StringResolver.ResolveString(1776927631) + response.pz}
         End If
 
         ' One command per address. The first failure returns without undoing commands already
         ' sent.
-        For Each address In update._targets
-            response = Await RunCommandAsync(StringResolver.ResolveString(1776927742) + update._source.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update._index) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
+        For Each address In update._addresses
+            response = Await RunCommandAsync(StringResolver.ResolveString(1776927742) + update._zone.ToString() + StringResolver.ResolveString(1776934241) + host + StringResolver.ResolveString(1776934241) + CStr(update._ttl) + StringResolver.ResolveString(1776934241) + recordType + StringResolver.ResolveString(1776934241) + address.ToString())
             If Not response.qb() Then
                 Return New CheckOutcome With {.Successful = False, .Message = StringResolver.ResolveString(1776927724) + recordType + StringResolver.ResolveString(1776927687) + address.ToString() + StringResolver.ResolveString(1776933993) + response.pz}
             End If
