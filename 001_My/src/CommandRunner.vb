@@ -12,7 +12,7 @@ Friend NotInheritable Class CommandRunner
     Private ReadOnly _cancellationToken As System.Threading.CancellationToken
     Private ReadOnly _handler As IRequestHandler
     ''' <summary>
-    ''' This is shared by every instance and keyed by the definition's akm, so each handler is built
+    ''' This is shared by every instance and keyed by the definition's ID, so each handler is built
     ''' once and then reused.
     ''' </summary>
     Friend Shared Handlers As New Dictionary(Of Guid, IRequestHandler)
@@ -29,7 +29,7 @@ Friend NotInheritable Class CommandRunner
         If Not Handlers.TryGetValue(_definition.ID, _handler) Then
             Select Case _definition.Method
                 Case SfoConfig.DnsUpdateMethod.DNS
-                    ' The aks payload must be of the type matching akr, or DirectCast throws.
+                    ' The MethodConfig payload must be of the type matching Method, or DirectCast throws.
                     _handler = New DnsUpdateHandler(address, DirectCast(definition.MethodConfig, DnsUpdaterDnsConfig))
                 Case SfoConfig.DnsUpdateMethod.Http
                     _handler = New HttpUpdateHandler(address, DirectCast(definition.MethodConfig, BaseHttpConfig))

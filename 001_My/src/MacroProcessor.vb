@@ -1,6 +1,6 @@
 Public NotInheritable Class MacroProcessor
     ''' <summary>
-    ''' Holds one DispatchQueue per subscriber akv, created on that subscriber's first event and
+    ''' Holds one DispatchQueue per subscriber ID, created on that subscriber's first event and
     ''' reused afterwards.
     ''' </summary>
     Friend Shared _sinks As New Dictionary(Of Guid, DispatchQueue)
@@ -184,7 +184,7 @@ Public NotInheritable Class MacroProcessor
 
         ' Can we obtain the subscriber's queue?
         Dim queue As DispatchQueue = Nothing
-        ' The sender is built only once per akv, so later changes to the subscriber do not rebuild
+        ' The sender is built only once per ID, so later changes to the subscriber do not rebuild
         ' it.
         If Not _sinks.TryGetValue(subscriber.ID, queue) Then
             ' Create the queue.
@@ -199,7 +199,7 @@ Public NotInheritable Class MacroProcessor
     End Sub
 
     ''' <summary>
-    ''' Throws on an unknown delivery method. The alc value must match the method's settings type.
+    ''' Throws on an unknown delivery method. The MethodConfig value must match the method's settings type.
     ''' </summary>
     Friend Shared Function CreateSender(ByVal subscriber As SfoConfig.NotifyHandler) As LoggingProvider
         ' Create a sender appropriate for the delivery method.

@@ -156,7 +156,7 @@ CloseSocket:
     End Function
 
     Private Async Function BatchQuery(ByVal update As IRequestHandler.RequestContext) As Task(Of CheckOutcome)
-        ' Only the first address's bnj() chooses the record type for all commands.
+        ' Only the first address's GetIpVersion() chooses the record type for all commands.
         Dim recordType = If(update._addresses(0).GetIpVersion() = 6, StringResolver.ResolveString(1776928595), StringResolver.ResolveString(1776928619))
         ' This is reference identity, unlike the count comparison in TcpExchange.
         Dim host = If(update._zone Is update._hostName, StringResolver.ResolveString(1776927239), update._hostName.SubName(0, update._hostName.LabelCount() - update._zone.LabelCount()).ToString())
