@@ -80,7 +80,7 @@ Public Class ConfigTests
         Dim cfg As New SfoConfig
         Using rdr = XmlReader.Create(New StringReader(V1Xml))
             rdr.MoveToContent()
-            cfg.V1Load2(rdr)
+            cfg.V1Load(rdr)
         End Using
         Dim issues = SfoConfig.IssueList.ToString
         Assert.Contains("'Microsoft DNS via WMI'", issues)

@@ -50,7 +50,7 @@ Friend NotInheritable Class AppConfig
             SfoConfig.IssueList.Clear()
             Using rdr As XmlReader = XmlReader.Create(v1Path)
                 rdr.MoveToContent()
-                cfg.V1Load2(rdr)
+                cfg.V1Load(rdr)
             End Using
             For Each line As String In SfoConfig.IssueList.ToString.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
                 TraceLog.Write(TraceLog.LogLevel.Warning, line, Nothing)

@@ -369,7 +369,7 @@ Friend Class SfoConfig
             jo.Add("PollingIVSomeDown", CLng(PollingIVBad))
             jo.Add("PollingRetries", CLng(PollingRetries))
             jo.Add("PollingIVRetry", CLng(PollingIVRetry))
-            ' The PollingMethodID lookup throws for Unknown. V1Load2 drops such sets before they
+            ' The PollingMethodID lookup throws for Unknown. V1Load drops such sets before they
             ' get here.
             jo.Add("PollingMethod", PollingMethodID(PollingMethod))
             If PollingConfig IsNot Nothing Then jo.Add("PollingConfig", PollingConfig.Serialize)
@@ -481,7 +481,7 @@ Friend Class SfoConfig
                 Case "PING"
                     ss.PollingMethod = SfoConfig.PollingMethod.PING
                     ss.PollingConfig = New EmptyConfig
-                ' The children are still read below, which keeps the reader in step. V1Load2 then
+                ' The children are still read below, which keeps the reader in step. V1Load then
                 ' discards the set.
                 Case Else
                     ss.PollingMethod = SfoConfig.PollingMethod.Unknown
@@ -852,7 +852,7 @@ Friend Class SfoConfig
     ''' Options is created only when an Options element is present, and ServerSets is always reset
     ''' first.
     ''' </summary>
-    Friend Sub V1Load2(rdr As Xml.XmlReader)
+    Friend Sub V1Load(rdr As Xml.XmlReader)
 
         ServerSets = New List(Of ServerSet)
         Dim xmr As New XmlReaderMarker(rdr)
@@ -863,11 +863,11 @@ Friend Class SfoConfig
             Select Case rdr.Name
                 Case "Options"
                     Options = New SfoOptions
-                    Dim wells As Boolean
-                    Options.V1Load_Options(rdr, wells, DefaultEmailConfig)
+                    Dim winEventLog As Boolean
+                    Options.V1Load_Options(rdr, winEventLog, DefaultEmailConfig)
                     ' The v1 Windows event log flag becomes a default WinEvent notifier for
                     ' server-down and DNS-failure events.
-                    If wells Then
+                    If winEventLog Then
                         Dim vn As New NotifyHandler
                         vn.EvServerDown = True
                         vn.EvServerRecover = False
