@@ -46,7 +46,7 @@ Friend NotInheritable Class CommandRunner
         End If
     End Sub
     ''' <summary>
-    ''' Runs the update once: ReportResult on success, ForwardRequest on failure. A handler that is not
+    ''' Runs the update once: ReportResult on success, ReportFailure on failure. A handler that is not
     ''' ready is reported as not updated.
     ''' </summary>
     Friend Async Function RunAsync() As Task
@@ -67,13 +67,13 @@ Friend NotInheritable Class CommandRunner
             End If
             outcome = Await _handler.ExecuteAsync(context, String.Join(" ", _addresses.Select(Function(address) address.ToString())), _cancellationToken)
         Catch ex As Exception
-            ForwardRequest(ex.Message, If(TypeOf ex Is TimeoutException OrElse TypeOf ex Is System.Net.Sockets.SocketException OrElse TypeOf ex Is System.Net.WebException, UpdateFailure.Unreachable, UpdateFailure.Error), Nothing)
+            ReportFailure(ex.Message, If(TypeOf ex Is TimeoutException OrElse TypeOf ex Is System.Net.Sockets.SocketException OrElse TypeOf ex Is System.Net.WebException, UpdateFailure.Unreachable, UpdateFailure.Error), Nothing)
             Return
         End Try
         If outcome.Successful Then
             ReportResult(True)
         Else
-            ForwardRequest(outcome.Message, UpdateFailure.Refused, outcome.Info)
+            ReportFailure(outcome.Message, UpdateFailure.Refused, outcome.Info)
         End If
     End Function
     Friend Sub ReportResult(ByVal success As Boolean)
@@ -118,7 +118,7 @@ Friend NotInheritable Class CommandRunner
     ''' <summary>
     ''' _addresses(0) must exist because it decides the IPv6 flag passed on.
     ''' </summary>
-    Friend Sub ForwardRequest(ByVal request As String, ByVal kind As UpdateFailure, ByVal detail As String)
-        _service.ReportDnsFailure(_definition, _address, _addresses(0).GetIpVersion = 6, kind, request, _state, detail)
+    Friend Sub ReportFailure(ByVal message As String, ByVal kind As UpdateFailure, ByVal detail As String)
+        _service.ReportDnsFailure(_definition, _address, _addresses(0).GetIpVersion = 6, kind, message, _state, detail)
     End Sub
 End Class

@@ -133,9 +133,9 @@ Partial Friend NotInheritable Class MonitorService
     ''' An update failed: the state turns Rejected, the problem is logged and kept as the current
     ''' one for this name and DNS server, and an event is raised when it was not failing already.
     ''' </summary>
-    Friend Sub ReportDnsFailure(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As UpdateFailure, ByVal request As String, ByVal state As ConnectionState, ByVal detail As String)
+    Friend Sub ReportDnsFailure(ByVal server As SfoConfig.DnsServer, ByVal address As IpAddress, ByVal ipv6 As Boolean, ByVal kind As UpdateFailure, ByVal message As String, ByVal state As ConnectionState, ByVal detail As String)
         Dim wasRejected = (state._status = UpdateStatus.Rejected)
-        Dim reason = If(String.IsNullOrEmpty(detail), request, request & " (" & detail & ")")
+        Dim reason = If(String.IsNullOrEmpty(detail), message, message & " (" & detail & ")")
         state.SetStatus(False, reason)
         Dim target = server.Host.ToDisplayName(False) & If(address Is Nothing OrElse server.Host.HasHandle, String.Empty, " (" & address.ToString() & ")")
         Dim text = "Could not update the " & If(ipv6, "AAAA", "A") & " records of " & state._hostName.ToString(False) & " on " & target & ": " & reason
