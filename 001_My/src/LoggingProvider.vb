@@ -1,6 +1,6 @@
 ''' <summary>
-''' Base of the notification senders. The queue hands each event to DeliverAsync, which keeps its header, body
-''' and severity for the sender and delivers it through the sender's SendAsync.
+''' Base of the notification senders. The queue hands each event to DeliverAsync, which keeps its header,
+''' body and severity for the sender and delivers it through the sender's SendAsync.
 ''' </summary>
 Friend MustInherit Class LoggingProvider
     ' When set, the queue URL-escapes the values it hands to DeliverAsync.

@@ -2,7 +2,8 @@ Imports System.IO
 
 ''' <summary>
 ''' Builds a byte packet. Numbers are big-endian except var-ints, which are written 7 bits a byte,
-''' low bits first, with the high bit set while more bytes follow. PacketReader reads the same forms back.
+''' low bits first, with the high bit set while more bytes follow. PacketReader reads the same forms
+''' back.
 ''' </summary>
 Friend NotInheritable Class PacketWriter
     Private ReadOnly _stream As New MemoryStream()
